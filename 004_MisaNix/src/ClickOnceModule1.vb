@@ -1,0 +1,5 @@
+Partial Public Class ClickOnceModule1
+    Inherits AddinExpress.MSO.ADXClickOnceModule
+    
+
+End Class
