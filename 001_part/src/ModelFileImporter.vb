@@ -179,8 +179,8 @@ Friend Module ModelFileImporter
 		Dim variables As New List(Of ImportedEquation)
 
 		' Only a bracketed run without nested brackets counts, and only when the next non-space
-		' character is "=". The lookahead checks for "=" without making it part of the match.
-		Dim RegexPattern As String = "\[([^\[\]]+)\](?=\s*=)"
+		' character is "=". The match runs on to the end of the line, so it holds the equation too.
+		Dim RegexPattern As String = "\[([^\[\]]+)\]\s*=.*"
 
 		For Each found As Match In Regex.Matches(responses, RegexPattern)
 			If Not found.Success Then Continue For
@@ -217,10 +217,10 @@ Friend Module ModelFileImporter
 
 			' remove brackets if they are there
 			If codename.StartsWith("[") Then
-				codename = codename.Substring(2)
+				codename = codename.Substring(1)
 			End If
 			If codename.EndsWith("]") Then
-				codename = codename.Substring(0, codename.Length - 2)
+				codename = codename.Substring(0, codename.Length - 1)
 			End If
 
 			'Check the variable text against the regex

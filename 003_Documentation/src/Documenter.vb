@@ -343,8 +343,8 @@ Public Class Documenter
                 ' The columns are autofitted first, and the loop below then caps any wider column
                 ' at _maxColumnWidth.
                 .Resize(tRow, 4).EntireColumn.AutoFit()
-                ' Rows are sorted by the Group column.
-                .Resize(tRow, 4).Sort(.Resize(tRow, 1), XlSortOrder.xlAscending)
+                ' Rows below the header row are sorted by the Group column.
+                .Resize(tRow, 4).Sort(.Resize(tRow, 1), XlSortOrder.xlAscending, Header:=XlYesNoGuess.xlYes)
             End With
 
             Dim tCol As Integer

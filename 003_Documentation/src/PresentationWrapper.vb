@@ -91,6 +91,12 @@ Public Class PresentationWrapper
         Return InsertSectionSlide(1, SectionText)
     End Function
 
+    Public Function InsertSectionSlide(position As Integer, SectionText As String) As PowerPoint.Slide
+        Dim sld As PowerPoint.Slide = _pres.Slides.Add(position, PowerPoint.PpSlideLayout.ppLayoutSectionHeader)
+        sld.Shapes(1).TextFrame.TextRange.Text = SectionText
+        Return sld
+    End Function
+
     Public Function InsertTitleSlide(titleText As Dictionary(Of String, String)) As PowerPoint.Slide
         ' Reuses the existing first slide instead of adding one. Shapes are deleted from the last
         ' down to index 2, so each deletion does not shift the indexes still to visit.

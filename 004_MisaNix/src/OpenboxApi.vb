@@ -1,6 +1,6 @@
 Imports System.Reflection
 Imports System.Runtime.InteropServices
-Imports OpenboxMcp.Core.Abstractions
+Imports CalmetoMcp.Core.Abstractions
 
 ''' <summary>
 ''' COM-visible facade that exposes the Openbox core capabilities to other Add-Ins.
@@ -10,20 +10,20 @@ Imports OpenboxMcp.Core.Abstractions
 <Obfuscation(Exclude:=True, ApplyToMembers:=True)>
 <Guid("82401AFF-7765-4573-81E9-60D967ABEE9B")>
 Public Class OpenboxApi
-    Implements IOpenboxApi
+    Implements ICalmetoApi
 
     ''' <summary>
     ''' Callers can compare this value to detect which interface revision they are talking to.
     ''' </summary>
     Private Const currentApiVersion As Integer = 1
 
-    Public ReadOnly Property ApiVersion As Integer Implements IOpenboxApi.ApiVersion
+    Public ReadOnly Property ApiVersion As Integer Implements ICalmetoApi.ApiVersion
         Get
             Return currentApiVersion
         End Get
     End Property
 
-    Public ReadOnly Property LanguageVersion As String Implements IOpenboxApi.LanguageVersion
+    Public ReadOnly Property LanguageVersion As String Implements ICalmetoApi.LanguageVersion
         Get
             Return "0.11"
         End Get
@@ -32,10 +32,10 @@ Public Class OpenboxApi
     ''' <summary>
     ''' Any exception is reported as False, so a failed check looks the same as no open model.
     ''' </summary>
-    Public ReadOnly Property IsModelOpen As Boolean Implements IOpenboxApi.IsModelOpen
+    Public ReadOnly Property IsModelOpen As Boolean Implements ICalmetoApi.IsModelOpen
         Get
             Try
-                Return OpenboxSession.IsModelOpen
+                Return CalmetoSession.IsModelOpen
             Catch
                 Return False
             End Try
@@ -46,18 +46,18 @@ Public Class OpenboxApi
     ''' Every member catches its own exceptions so they never cross the COM boundary. Here 0 means
     ''' the submission failed.
     ''' </summary>
-    Public Function SubmitModel(dratarexText As String, replaceExisting As Boolean, withPreview As Boolean) As Long Implements IOpenboxApi.SubmitModel
+    Public Function SubmitModel(dratarexText As String, replaceExisting As Boolean, withPreview As Boolean) As Long Implements ICalmetoApi.SubmitModel
         Try
-            Return OpenboxSession.Instance.Submit(dratarexText, replaceExisting, withPreview)
+            Return CalmetoSession.Instance.Submit(dratarexText, replaceExisting, withPreview)
         Catch ex As Exception
             ModelMakerEngine.Telemetry.SubmitException(ex, Nothing)
             Return 0
         End Try
     End Function
 
-    Public Function GetStatus(submissionId As Long) As String Implements IOpenboxApi.GetStatus
+    Public Function GetStatus(submissionId As Long) As String Implements ICalmetoApi.GetStatus
         Try
-            Return OpenboxSession.Instance.GetStatus(submissionId)
+            Return CalmetoSession.Instance.GetStatus(submissionId)
         Catch ex As Exception
             ModelMakerEngine.Telemetry.SubmitException(ex, Nothing)
             Return "unknown"
@@ -68,18 +68,18 @@ Public Class OpenboxApi
     ''' On failure the caller still receives JSON, built by ErrorJson with ValidationFailed, so it
     ''' can parse the result the same way.
     ''' </summary>
-    Public Function GetValidationJson(submissionId As Long) As String Implements IOpenboxApi.GetValidationJson
+    Public Function GetValidationJson(submissionId As Long) As String Implements ICalmetoApi.GetValidationJson
         Try
-            Return OpenboxSession.Instance.GetValidationJson(submissionId)
+            Return CalmetoSession.Instance.GetValidationJson(submissionId)
         Catch ex As Exception
             ModelMakerEngine.Telemetry.SubmitException(ex, Nothing)
-            Return OpenboxSession.ErrorJson(ErrorCode.ValidationFailed, ex.Message)
+            Return CalmetoSession.ErrorJson(ErrorCode.ValidationFailed, ex.Message)
         End Try
     End Function
 
-    Public Function GetValidationText(submissionId As Long) As String Implements IOpenboxApi.GetValidationText
+    Public Function GetValidationText(submissionId As Long) As String Implements ICalmetoApi.GetValidationText
         Try
-            Return OpenboxSession.Instance.GetValidationText(submissionId)
+            Return CalmetoSession.Instance.GetValidationText(submissionId)
         Catch ex As Exception
             ModelMakerEngine.Telemetry.SubmitException(ex, Nothing)
             Return "Error: " & ex.Message

@@ -31,7 +31,9 @@ Class PipeManager
                                                   ' session ends and the loop recreates the server.
                                                   Try
                                                       ' Create security settings that allow the current user to connect
-                                                      Dim pipeSecurity As New System.IO.Pipes.PipeSecurity()
+                                                      ' Only Windows has pipe ACLs; elsewhere (Mono) the pipe is a Unix socket and takes none.
+                                                      Dim pipeSecurity As System.IO.Pipes.PipeSecurity = If(Environment.OSVersion.Platform = PlatformID.Win32NT, New System.IO.Pipes.PipeSecurity(), Nothing)
+                                                      If pipeSecurity IsNot Nothing Then
                                                       Using identity = WindowsIdentity.GetCurrent()
                                                           ' The pipe's ACL holds only this allow rule, for the
                                                           ' current user's SID.
@@ -40,6 +42,7 @@ Class PipeManager
                                                         System.Security.AccessControl.AccessControlType.Allow)
                                                           pipeSecurity.AddAccessRule(rule)
                                                       End Using
+                                                      End If
 
                                                       ' Create a new named pipe server for each connection
                                                       Using pipeServer As New System.IO.Pipes.NamedPipeServerStream(

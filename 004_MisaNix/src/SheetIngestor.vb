@@ -72,6 +72,10 @@ Class SheetIngestor
     ''' uniquely named and will otherwise fail
     ''' </summary>
     Friend Shared Sub ImportSelectedSheets(ExcelApp As Application, getAppContainer As Func(Of AppContainer))
+        If ExcelApp.ActiveWindow Is Nothing OrElse ExcelApp.ActiveWorkbook Is Nothing Then
+            Messaging.ShowAlert("There is no workbook open.", MsgBoxStyle.Exclamation)
+            Exit Sub
+        End If
         getAppContainer.Invoke()
         'change the app status to working
         Dim alerts As Boolean = ExcelApp.DisplayAlerts
@@ -156,7 +160,7 @@ Class SheetIngestor
         'mark the duplicates in yellow
         Try
             ' The first COM error ends marking, and the remaining entries get no comment.
-            markDuplicates(duplicates, activeBook)
+            markDuplicates(duplicates, ExcelApp.ActiveWorkbook)
         Catch no As NetOfficeCOMException
             'We get here if the name is same as a builtin name, we just want to ignore these
             Telemetry.SubmitException(no, Nothing)
@@ -299,7 +303,7 @@ Class SheetIngestor
             Dim labelCol = InputBox("Which column are the labels in?", "Openbox")
             ' Cancelling still runs the Finally, which reopens the original.
             If String.IsNullOrEmpty(labelCol) Then Exit Sub
-            Dim labelChecker = New WorkbookLabelChecker(wb, selectedSheets, UINext.Views.IngestionOptions.convertXLAlphaColReference(labelCol), ModelMakerOptions.Instance.FirstInputFunctionRow)
+            Dim labelChecker = New WorkbookLabelChecker(wb, selectedSheets, AM.Interop.Excel.RangeName.GetColumnNumber(labelCol.Trim().ToUpperInvariant()), ModelMakerOptions.Instance.FirstInputFunctionRow)
             labelChecker.ProcessBook()
             If labelChecker.IssuesFound Then
                 'put issues in a new xlsx workbook

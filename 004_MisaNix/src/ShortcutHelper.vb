@@ -9,8 +9,8 @@ Friend Class ShortcutHelper
             Dim shell As Object = CreateObject("WScript.Shell")
             Dim shortcut As Object = shell.CreateShortcut(shortcutPath)
             Dim targetPath As String = shortcut.TargetPath
-            Runtime.InteropServices.Marshal.ReleaseComObject(shortcut)
-            Runtime.InteropServices.Marshal.ReleaseComObject(shell)
+            ModelMakerEngine.DummyMarshal.ReleaseCOMObject(shortcut)
+            ModelMakerEngine.DummyMarshal.ReleaseCOMObject(shell)
             Return targetPath
         Catch ex As Exception
             Return String.Empty

@@ -21,7 +21,11 @@ Imports Newtonsoft.Json
 
 Friend NotInheritable Class updateHandler
 
-    Private Const _apiUrl As String = "https://api.eu.cryptlex.com/v3"
+    Private Shared ReadOnly Property _apiUrl As String
+        Get
+            Return ModelMakerOptions.ReleaseServerURL
+        End Get
+    End Property
     Private Shared _updateURL As String
 
     Friend Shared Event UpdateStatusChanged(ByVal updateAvailable As Boolean)

@@ -11,6 +11,8 @@ using System.Threading.Tasks;
 
 internal abstract class ClaudeChatWrapper : AmyWrapperBase
 {
+    private const string HumanSalutation = "\n\nHuman:";
+    private const string AssistantSalutation = "\n\nAssistant:";
     private string lastResponseCode;
     private AnthropicClient client;
     private SamplingParameters parameters;

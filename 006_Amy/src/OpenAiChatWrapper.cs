@@ -74,13 +74,13 @@ internal sealed class OpenAiChatWrapper : AmyWrapperBase
     public override async Task<string> GetResponse(string userInput, bool isDoc)
     {
         this.AppendUserInput(userInput, isDoc);
-        ChatChoice choice = await this.conversation.GetResponseFromChatbotAsync();
+        ChatChoice choice = await this.conversation.GetChatChoiceAsync();
         string responseResult = "";
 
         switch (choice.FinishReason)
         {
             case "function_call":
-                ToolCall fc = JsonConvert.DeserializeObject<ToolCall>(choice.Message.FunctionCall.ToString());
+                ToolCall fc = JsonConvert.DeserializeObject<ToolCall>(choice.Message.FunctionCall().ToString());
                 switch (fc.NameEnum)
                 {
                     case FunctionKind.unknownFunction:
@@ -110,7 +110,7 @@ internal sealed class OpenAiChatWrapper : AmyWrapperBase
     {
         this.conversation.AppendExampleChatbotOutput("Find the answer for my question using the following similar EL3 model excerpts from similar models:");
         Task<string> task = this.GetResponse(FewShotComponents(user_input, threshold, numberOfExamples), false);
-        task.Wait(this.maxAITimeout);
+        task.Wait(maxAITimeout);
         if (task.IsCompleted)
         {
             return task.Result;
@@ -213,7 +213,7 @@ internal sealed class OpenAiChatWrapper : AmyWrapperBase
             });
         tempConvo.AppendSystemMessage(sys_SummarizeAFormulaList);
         tempConvo.AppendUserInput($"Here is the model's answers:{allResponsesText}");
-        Task<ChatChoice> task = tempConvo.GetResponseFromChatbotAsync();
+        Task<ChatChoice> task = tempConvo.GetChatChoiceAsync();
         task.Wait(maxAITimeout);
         if (task.IsCompleted)
             return $"{task.Result}";
@@ -278,11 +278,13 @@ internal sealed class OpenAiChatWrapper : AmyWrapperBase
     }
     #endregion IAmy Methods
 
-    private static OpenAIAPI GetOpenAIAPI(string apiKey)
+    internal static OpenAIAPI GetOpenAIAPI(string apiKey)
     {
         // Source: https://stackoverflow.com/a/70096772
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12;
-        return new OpenAIAPI(new APIAuthentication(apiKey));
+        OpenAIAPI api = new OpenAIAPI(new APIAuthentication(apiKey)) { HttpClientFactory = new FunctionCallKeeper() };
+        api.ApiUrlFormat = ModelMakerOptions.ApiUrlFormat ?? api.ApiUrlFormat;
+        return api;
     }
 
     public override string WriteFormulasBasedOnExamples(string description, List<string> responsesAndContext)
@@ -318,7 +320,7 @@ internal sealed class OpenAiChatWrapper : AmyWrapperBase
             "____" + description +
             "\n____";
         Task<string> task = this.GetResponse(question, false);
-        task.Wait(this.maxAITimeout);
+        task.Wait(maxAITimeout);
         if (task.IsCompleted)
         {
             return task.Result;
@@ -346,7 +348,7 @@ internal sealed class OpenAiChatWrapper : AmyWrapperBase
             nodeToBeWrittenFormulaFor +
             " and nothing else for me.",
             false);
-        task.Wait(this.maxAITimeout);
+        task.Wait(maxAITimeout);
         if (task.IsCompleted)
         {
             return task.Result;
@@ -378,7 +380,7 @@ internal sealed class OpenAiChatWrapper : AmyWrapperBase
     }
 
     #region few shot examples set 1
-    public override string OpenboxGetBasicTimeSettings
+    public override string CalmetoGetBasicTimeSettings
     {
         get
         {

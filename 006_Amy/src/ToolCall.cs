@@ -26,9 +26,9 @@ internal sealed class ToolCall
             }
             if (name == "function_a")
             {
-                return FunctionKind.FunctionA;
+                return FunctionKind.getSimilarFormulas;
             }
-            return FunctionKind.None;
+            return FunctionKind.unknownFunction;
         }
     }
 

@@ -87,6 +87,8 @@ Write a list of the items in the report and put <r> and </r> tags around them. F
 You will offer to explain any part or section of it, or to highlight any issues in the model that might be significant.";
 
 
+        protected const string sys_SummarizeAFormulaList = @"You are an expert financial modeller. You will be given the answers an assistant gave while building a model. Your job is to list every formula and every input or assumption in them, one per line, in the format [name] = formula, with units in curly brackets where they were given. Keep the square brackets around names and leave out the explanations. If a formula was given more than once, list only its latest version.";
+
         protected const string _amyHi = "Hi, I'm Amy (Assistant Modeller for You), your AI Modelling Assistant. \n";
         protected const string _initialAmyresponseReview = "I'm here today to review the current Calmeto model.";
         protected const string _initialAmyresponseBuilder = "I'm here to help you with the current Calmeto model.";
