@@ -80,11 +80,11 @@ namespace NetOffice.ExcelApi
             set => Put(value, SetValue);
         }
 
-        /// <summary>The A1 formula ("=..."), or the constant as text.</summary>
+        /// <summary>The A1 formula ("=..."), or the constant as text. Like Excel, a reference naming this workbook is kept without its name.</summary>
         public object Formula
         {
             get => Grid(FormulaOf);
-            set => Put(value, SetValue);
+            set => Put(value is string s ? s.Replace("[" + Sheet.Parent.Name + "]", "") : value, SetValue);
         }
         public object FormulaArray
         {

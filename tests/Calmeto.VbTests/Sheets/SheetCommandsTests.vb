@@ -126,7 +126,7 @@ Public Class SheetCommandsTests
     <Theory>
     <InlineData("B1", "Amount", "=Sales[[#Headers],[Product]]")>
     <InlineData("A2", "Amount", "=SUMIFS(Sales[[#All],[Amount]], Sales[[#All],[Region]],""North"")")>
-    <InlineData("A3", "Product", "=Sheet1!B3", Skip:="The Excel stand-in does not yet take a formula naming its own workbook ([Book.xlsx]Sheet1!B3), which Excel stores as Sheet1!B3")>
+    <InlineData("A3", "Product", "=Sheet1!B3")>
     <InlineData("C4", "Amount", "=Sales[[#Totals],[Amount]]")>
     <InlineData("E1", Nothing, "")>
     Public Sub TableLink_WritesTheFormulaForTheSelectedCell(cell As String, lookupOn As String, formula As String)
