@@ -13,10 +13,10 @@ Imports Amy
 Friend Module ModelFileImporter
 
 	''' <summary>
-	''' The greedy ".*" spans from the first "[" to the last "]". For example, "[A] = x [B]"
-	''' captures "A] = x [B".
+	''' The units in curly brackets: the capture spans from the first "{" to the last "}". For
+	''' example, "[Price] = 3.2 {EUR}" captures "EUR".
 	''' </summary>
-	Private _bracketRegex As Regex = New Regex("\[(.*)\]", RegexOptions.Compiled)
+	Private _bracketRegex As Regex = New Regex("\{(.*)\}", RegexOptions.Compiled)
 
 	''' <summary>
 	''' Convert a .csv or Excel file to a string
@@ -228,7 +228,7 @@ Friend Module ModelFileImporter
 			' If successful, separate the variable out
 			If matches.Count > 0 Then
 				variable = matches(0).Groups(1).Value
-				' Once a bracket is found, everything from the first "{" onward is dropped, so
+				' Once units are found, everything from the first "{" onward is dropped, so
 				' "Sales {EUR}" becomes "Sales".
 				fullName = fullName.Split(New Char() {"{"c}, 2)(0).Trim()
 			End If
@@ -236,7 +236,7 @@ Friend Module ModelFileImporter
 			' Put the string together to make the imported equation
 			Dim isConstant As Boolean = variableText.Trim.EndsWith("*")
 
-			' The text after "=" becomes the equation, and the first bracket capture becomes the
+			' The text after "=" becomes the equation, and the curly-bracket capture becomes the
 			' units. Trim removes any brackets left on either end of the name.
 			Dim n As New ImportedEquation(codename.Trim("[", "]"), fullName, variable, isConstant)
 			Return n

@@ -1,6 +1,3 @@
-' For Host (AddinModule.vb): this part of AddinModule gives
-'   Friend Shared Function McpTools() As Tools      - the MCP tools, for PipeManager.StartPipeServer(McpTools())
-'   Friend Shared Function ComApi() As OpenboxApi   - the COM automation object other add-ins reach
 Imports Newtonsoft.Json.Linq
 
 Partial Public Class AddinModule

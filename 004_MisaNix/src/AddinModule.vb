@@ -85,23 +85,23 @@ Partial Public Class AddinModule
     ''' <summary>Asked by the button, the check runs at once and may warn; at start-up it runs quietly in the background.</summary>
     Private Sub CheckForUpdates(warnUser As Boolean)
         If warnUser Then
-            updateHandler.LookForUpdate(True)
-            OfferUpdate(True)
+            If updateHandler.LookForUpdate(True) Then OfferUpdate()
         Else
             Dim worker As New BackgroundWorker
-            AddHandler worker.DoWork, Sub() updateHandler.LookForUpdate(False)
+            AddHandler worker.DoWork, Sub(s, ev) ev.Result = updateHandler.LookForUpdate(False)
             AddHandler worker.RunWorkerCompleted, Sub(s, ev)
-                                                      If ev.Error Is Nothing Then OfferUpdate(False) Else telemetryHandler.TryToReportToExceptionless(ev.Error)
+                                                      If ev.Error IsNot Nothing Then
+                                                          telemetryHandler.TryToReportToExceptionless(ev.Error)
+                                                      ElseIf CBool(ev.Result) Then
+                                                          OfferUpdate()
+                                                      End If
                                                   End Sub
             worker.RunWorkerAsync()
         End If
     End Sub
 
-    Private Sub OfferUpdate(warnUser As Boolean)
-        If String.IsNullOrEmpty(updateHandler.UpdateURL) Then
-            If warnUser Then ExcelApp.StatusBar = "Calmeto is up to date: the latest version is " & updateHandler.LatestVersion
-            Return
-        End If
+    Private Sub OfferUpdate()
+        If String.IsNullOrEmpty(updateHandler.UpdateURL) Then Return
         Using form As New UpdateForm($"Version {updateHandler.LatestVersion} of Calmeto is available (you have {updateHandler.versionNo()}). Would you like to update now?")
             If form.ShowDialog() = DialogResult.Yes Then updateHandler.deployMSIUpdate(ExcelApp)
         End Using

@@ -66,14 +66,14 @@ Public Class MCPPromptHandler
         })
 
         promptDefs.Add("explain model", New PromptDefinition With {
-            .Name = "explain",
+            .Name = "explain model",
             .Description = "Explain a model, with reference to a scope and requirements.",
             .Arguments = {},
             .ResponseGenerator = AddressOf explainPromptGenerator
         })
 
         promptDefs.Add("review against scope", New PromptDefinition With {
-            .Name = "review against scopee",
+            .Name = "review against scope",
             .Description = "Review the current model against the scope and requirements",
             .Arguments = {},
             .ResponseGenerator = AddressOf reviewScopePromptGenerator

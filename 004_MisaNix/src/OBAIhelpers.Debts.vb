@@ -30,7 +30,7 @@ Partial Friend Class AIManager
                            put($"{n} balance", $"BEG() + [{n} drawdown] - [{n} repayment]", cur, trancheSummary(t))
                            If t.PariPasuDrawdown.HasValue Then
                                put($"{n} drawdown", $"[Total debt drawdown] * [{n} share of drawdowns]", cur, t.DrawdownProfile)
-                               put($"{n} share of drawdowns", t.PariPasuDrawdown.Value.ToString(), "%", Nothing)
+                               put($"{n} share of drawdowns", (t.PariPasuDrawdown.Value / 100).ToString(), "%", Nothing)
                            Else
                                put($"{n} drawdown", $"IF([Financial close flag]=1, [{n} quantum], 0)", cur, t.DrawdownProfile)
                            End If

@@ -134,7 +134,7 @@ Class PipeManager
                 Key .id = id,
                 Key .result = New With {
                     Key .protocolVersion = "2024-11-05",
-                    Key .capabilities = New With {Key .tools = New Object() {}, Key .prompts = New Object() {}},
+                    Key .capabilities = New With {Key .tools = New JObject(), Key .prompts = New JObject()},
                     Key .serverInfo = New With {Key .name = "CalmetoMCP", Key .version = "1.0.0"}
                 }
             })
@@ -179,7 +179,7 @@ Class PipeManager
                         ' Call the tool and get results
                         Dim searchTool As Tool = _tools.GetToolByName(toolName)
                         If searchTool Is Nothing Then
-                            Return JsonConvert.SerializeObject(New With {Key .[error] = New With {Key .message = "Unknown tool " & toolName}})
+                            Return PipeHelpers.CreateErrorResponse(id, -32602, "Unknown tool " & toolName)
                         End If
 
                         ' The whole params token, name and arguments, goes to the tool. Its text

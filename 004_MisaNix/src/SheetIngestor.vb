@@ -72,10 +72,6 @@ Class SheetIngestor
     ''' uniquely named and will otherwise fail
     ''' </summary>
     Friend Shared Sub ImportSelectedSheets(ExcelApp As Application, getAppContainer As Func(Of AppContainer))
-        If ExcelApp.ActiveWindow Is Nothing OrElse ExcelApp.ActiveWorkbook Is Nothing Then
-            Messaging.ShowAlert("There is no workbook open.", MsgBoxStyle.Exclamation)
-            Exit Sub
-        End If
         getAppContainer.Invoke()
         'change the app status to working
         Dim alerts As Boolean = ExcelApp.DisplayAlerts
@@ -240,8 +236,8 @@ Class SheetIngestor
                             ' column A.
                             Dim inputName = xrng.Offset(0, nameCol + 1 - xrng.Column).Text.ToString
                             If Not String.IsNullOrEmpty(inputName) Then
-                                ' Add throws when two commented rows carry the same trimmed name.
-                                getComments.Add(inputName.Trim, cmt.Text)
+                                ' When two commented rows carry the same trimmed name, the later comment is kept.
+                                getComments.Item(inputName.Trim) = cmt.Text
                             End If
                         End If
                     Next

@@ -53,9 +53,8 @@ namespace Dashboards
 				throw new InvalidOperationException(XLParser.ExcelFormulaParser.Type(args).ToString());
 			}
 
-			// Evaluates the whole argument list, not only the first argument, and uses its text as
-			// the line item name.
-			LineItemName = evaluateDRATAREXValuesArg(args, cell);
+			// Evaluates the first argument and uses its text as the line item name.
+			LineItemName = evaluateDRATAREXValuesArg(args.ChildNodes[0], cell);
 			var sourceNode = proj.FindEqnNodeByName(LineItemName, false);
 			// Unknown line item leaves ArrayElements and NamedRangeEquiv null.
 			if (sourceNode == null) { return; }

@@ -1,3 +1,5 @@
+using System;
+using System.Linq;
 using Newtonsoft.Json.Linq;
 using OpenAI_API.Chat;
 using System.Collections.Concurrent;
@@ -17,6 +19,10 @@ internal static class ConversationExtensions
     {
         while (conversation.Messages.Count > lineNumber) conversation.Messages.RemoveAt(lineNumber);
     }
+
+    // The messages, one a line with its role.
+    internal static string MessagesText(this Conversation conversation) =>
+        string.Join(Environment.NewLine, conversation.Messages.Select(m => $"{m.Role}: {m.TextContent}"));
 
     internal static void RemoveMessagesBetween(this Conversation conversation, int startInclusive, int endInclusive)
     {

@@ -50,7 +50,7 @@ internal sealed class OpenAiChatWrapper : AmyWrapperBase
 
     public override string ConversationSoFar()
     {
-        return this.conversation.ToString();
+        return this.conversation.MessagesText();
     }
 
     public override void AppendUserInput(string userInput, bool isDoc)
@@ -251,9 +251,9 @@ internal sealed class OpenAiChatWrapper : AmyWrapperBase
                 if (chatMessage.TextContent == this._lastDocumentUploadedText)
                 {
                     this.conversation.Messages.RemoveAt(i);
-                    if (i < this.conversation.Messages.Count - 1)
+                    if (i < this.conversation.Messages.Count)
                     {
-                        this.conversation.Messages.RemoveAt(i + 1);
+                        this.conversation.Messages.RemoveAt(i);
                     }
                     this._lastDocumentUploadedText = string.Empty;
                     return true;

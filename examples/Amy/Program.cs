@@ -58,10 +58,10 @@ internal static class Program
         Show("RollbackToResponse(5)", "messages: " + amy.MessageCount);
         Show("RemoveLastUpload", amy.RemoveLastUpload() + ", messages: " + amy.MessageCount);
         Show("RemoveLastUpload again", amy.RemoveLastUpload().ToString());
+        Show("ConversationSoFar", amy.ConversationSoFar());
         amy.RemoveMessagesBetween(1, 2);
         Show("RemoveMessagesBetween(1, 2)", "messages: " + amy.MessageCount);
         Show("AllResponses", string.Join(Environment.NewLine, amy.AllResponses()));
-        Show("ConversationSoFar", amy.ConversationSoFar());
     }
 
     private static void Show(string what, string result) => Console.WriteLine("== " + what + ":" + Environment.NewLine + result);

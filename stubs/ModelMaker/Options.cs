@@ -35,6 +35,10 @@ namespace ModelMakerEngine
             set => Put(nameof(LibraryLocation), value);
         }
         public static string ReleaseChannel { get => Opt(nameof(ReleaseChannel), "stable"); set => Put(nameof(ReleaseChannel), value); }
+        /// <summary>The release server the add-in's update check asks.</summary>
+        public static string ReleaseServerURL { get => Opt(nameof(ReleaseServerURL), "https://api.eu.cryptlex.com/v3"); set => Put(nameof(ReleaseServerURL), value); }
+        /// <summary>OpenAI API address format ({0} version, {1} endpoint), e.g. http://127.0.0.1:5005/{0}/{1}; unset keeps the library's own.</summary>
+        public static string ApiUrlFormat { get => Opt(nameof(ApiUrlFormat), (string)null); set => Put(nameof(ApiUrlFormat), value); }
         public static string DefaultAIBotURL { get => Opt(nameof(DefaultAIBotURL), "https://www.product-site.example/ai-bot/"); set => Put(nameof(DefaultAIBotURL), value); }
         public static string OverriddenDefaultAIURL { get => Opt(nameof(OverriddenDefaultAIURL), ""); set => Put(nameof(OverriddenDefaultAIURL), value); }
         public static bool DRATAREXValuesToNamedRange { get => Opt(nameof(DRATAREXValuesToNamedRange), true); set => Put(nameof(DRATAREXValuesToNamedRange), value); }

@@ -7,6 +7,16 @@ namespace ClipboardLinker
     public static partial class ClipboardLinker
     {
         /// <summary>
+        /// Registers the clipboard formats asked for below in this process: under Mono's X11
+        /// clipboard a format is only asked of the clipboard's owner once it is registered.
+        /// </summary>
+        static ClipboardLinker()
+        {
+            System.Windows.Forms.DataFormats.GetFormat("Biff12");
+            System.Windows.Forms.DataFormats.GetFormat("OLEPackager");
+        }
+
+        /// <summary>
         /// The parts of an item moniker's display name such as "!Sheet1!R1C1:R3C2": the sheet and
         /// the first and last reference (the same when one cell or one row/column is named).
         /// </summary>

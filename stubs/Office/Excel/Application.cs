@@ -29,6 +29,9 @@ namespace NetOffice.ExcelApi
         public string UserName { get; set; } = Environment.UserName;
         public LanguageSettings LanguageSettings { get; } = new LanguageSettings();
         public AddIns AddIns { get; } = new AddIns();
+        /// <summary>The selected range; the host's "select" command sets it.</summary>
+        public object Selection { get; set; }
+        public bool UseSystemSeparators { get; set; } = true;
 
         /// <summary>The common part of the ranges, or null when they share no cell (or one is null).</summary>
         public Range Intersect(Range Arg1, Range Arg2, params Range[] more)

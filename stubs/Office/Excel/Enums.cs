@@ -15,6 +15,8 @@ namespace Microsoft.Office.Interop.Excel
 {
     public enum XlReferenceStyle { xlA1 = 1, xlR1C1 = -4150 }
     public partial interface _Application { }
-    public partial interface Workbook { }
+    public partial interface Workbook { Sheets Worksheets { get; } }
+    public partial interface Sheets { object this[object Index] { get; } }
+    public partial interface Worksheet { Range get_Range(object Cell1, object Cell2); }
     public partial interface Range : System.Collections.IEnumerable { }
 }

@@ -43,6 +43,7 @@ namespace NetOffice.ExcelApi
         }
 
         public Sheets Worksheets => new Sheets(this, () => SheetList);
+        Microsoft.Office.Interop.Excel.Sheets Microsoft.Office.Interop.Excel.Workbook.Worksheets => Worksheets;
         public Sheets Sheets => Worksheets;
         public Worksheet ActiveSheet
         {
@@ -111,7 +112,7 @@ namespace NetOffice.ExcelApi
     }
 
     /// <summary>A workbook's sheets (all of them, or a selection): 1-based or by name.</summary>
-    public partial class Sheets : IEnumerable
+    public partial class Sheets : IEnumerable, Microsoft.Office.Interop.Excel.Sheets
     {
         readonly Workbook _wb;
         readonly Func<IEnumerable<Worksheet>> _list;

@@ -13,7 +13,7 @@ using NetOffice.Exceptions;
 
 namespace NetOffice.ExcelApi
 {
-    public partial class Worksheet
+    public partial class Worksheet : Microsoft.Office.Interop.Excel.Worksheet
     {
         internal IXLWorksheet X;
         internal Worksheet(Workbook wb, IXLWorksheet x) { Parent = wb; X = x; }
@@ -34,6 +34,8 @@ namespace NetOffice.ExcelApi
             }
         }
         public Comments Comments => new Comments(X.CellsUsed(XLCellsUsedOptions.Comments).Where(c => c.HasComment).Select(c => new Comment(new Range(this, c.Address.RowNumber, c.Address.ColumnNumber, c.Address.RowNumber, c.Address.ColumnNumber))).ToList());
+
+        Microsoft.Office.Interop.Excel.Range Microsoft.Office.Interop.Excel.Worksheet.get_Range(object Cell1, object Cell2) => Range(Cell1, Cell2);
 
         /// <summary>A1 references ("B2", "A1:C3", "A:B", "3:4"), structured references ("Table1[Region]",
         /// "Table1[[#Headers],[Region]]"), workbook names, or the block between two ranges.</summary>

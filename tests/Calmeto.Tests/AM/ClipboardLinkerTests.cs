@@ -36,8 +36,12 @@ namespace Calmeto.Tests.AM
         }
 
         [Fact]
-        public void ClipboardWithoutExcelDataGivesNoRange()
+        public void ExcelDataOnTheClipboardIsSeen_PlainTextGivesNoRange()
         {
+            // Another program owns the X clipboard with Excel-format data.
+            System.Diagnostics.Process.Start("sh", "-c \"echo data | xclip -selection clipboard -t Biff12 -i\"").WaitForExit();
+            Assert.True(ClipboardLinker.ClipboardLinker.ClipBoardContainsExcel());
+            System.Windows.Forms.Clipboard.SetText("plain");
             Assert.False(ClipboardLinker.ClipboardLinker.ClipBoardContainsExcel());
             Assert.Throws<ArgumentNullException>(() => ClipboardLinker.ClipboardLinker.GetRange('R', 'C'));
         }

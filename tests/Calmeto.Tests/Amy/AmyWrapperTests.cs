@@ -79,14 +79,19 @@ namespace Calmeto.Tests.Amy
         }
 
         [Fact]
-        public async Task RemoveLastUpload_RemovesTheDocumentOnce()
+        public async Task RemoveLastUpload_RemovesTheDocumentAndItsReplyOnce()
         {
             AmyWrapperBase amy = NewAmy();
             await amy.GetResponse("a question", false);
             Assert.False(amy.RemoveLastUpload());
             await amy.GetResponse("the uploaded document", true);
+            await amy.GetResponse("a later question", false);
             Assert.True(amy.RemoveLastUpload());
-            Assert.Equal(4, amy.MessageCount);
+            Assert.Equal(5, amy.MessageCount);
+            string left = amy.ConversationSoFar();
+            Assert.DoesNotContain("the uploaded document", left);
+            Assert.Contains("user: a later question", left);
+            Assert.Contains("assistant: You asked: a later question", left);
             Assert.False(amy.RemoveLastUpload());
         }
 

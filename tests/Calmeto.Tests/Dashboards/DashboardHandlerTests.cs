@@ -100,16 +100,17 @@ namespace Calmeto.Tests.Dashboards
         }
 
         [Theory]
-        [InlineData(true, "=Revenue")]
-        [InlineData(false, "=DRATAREXValues(\"Revenue\")")]
-        public void ExcelCellsAreLinkedOnlyToVisibleNames(bool visible, string formula)
+        [InlineData(true, "=DRATAREXValues(\"Revenue\")", "=Revenue")]
+        [InlineData(true, "=DRATAREXValues(\"Sales\",\"North\")", "=Sales.North")]
+        [InlineData(false, "=DRATAREXValues(\"Revenue\")", "=DRATAREXValues(\"Revenue\")")]
+        public void ExcelCellsAreLinkedOnlyToVisibleNames(bool visible, string formula, string linked)
         {
-            var path = Path.Combine(Path.GetTempPath(), "calmeto-dash-" + visible + ".xlsx");
-            Book("=DRATAREXValues(\"Revenue\")", "Revenue").SaveAs(path, FileFormat.OpenXMLWorkbook);
+            var path = Path.Combine(Path.GetTempPath(), "calmeto-dash-" + System.Guid.NewGuid().ToString("N") + ".xlsx");
+            Book(formula, "Revenue", "Sales.North").SaveAs(path, FileFormat.OpenXMLWorkbook);
             var book = new NetOffice.ExcelApi.Application().Workbooks.Open(path);
-            book.Names.First().Visible = visible;
+            foreach (var name in book.Names) name.Visible = visible;
             DashboardHandler.ProcessCellsWithDRATAREXValues(book, Model());
-            Assert.Equal(formula, ((NetOffice.ExcelApi.Worksheet)book.Worksheets["Dashboard"]).Range("B2").Formula);
+            Assert.Equal(linked, ((NetOffice.ExcelApi.Worksheet)book.Worksheets["Dashboard"]).Range("B2").Formula);
         }
 
         [Fact]

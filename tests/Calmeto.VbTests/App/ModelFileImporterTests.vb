@@ -10,13 +10,14 @@ Namespace App
     Public Class ModelFileImporterTests
 
         <Theory>
-        <InlineData("Here: [Revenue] = [Sales] * [Price]", "Revenue", "[Sales] * [Price]", False)>
-        <InlineData("[Days in year] = 365 {days} *", "Days in year", "365", True)>
-        <InlineData("[Revenue] is the output", "", "", False)>
-        Public Sub ParseEquationText_FindsBracketedEquationsInAnAnswer(answer As String, name As String, equation As String, constant As Boolean)
+        <InlineData("Here: [Revenue] = [Sales] * [Price]", "Revenue", "[Sales] * [Price]", "", False)>
+        <InlineData("[Days in year] = 365 {days} *", "Days in year", "365", "days", True)>
+        <InlineData("[Revenue] is the output", "", "", "", False)>
+        Public Sub ParseEquationText_FindsBracketedEquationsInAnAnswer(answer As String, name As String, equation As String, units As String, constant As Boolean)
             Dim found = ModelFileImporter.ParseEquationText(answer)
             Assert.Equal(name, String.Join("|", found.Select(Function(e) e.GetName())))
             Assert.Equal(equation, String.Join("|", found.Select(Function(e) e.GetEquation())))
+            Assert.Equal(units, String.Join("|", found.Select(Function(e) e.GetUnits())))
             Assert.Equal(constant, found.Any(Function(e) e.GetIsConstant()))
         End Sub
 

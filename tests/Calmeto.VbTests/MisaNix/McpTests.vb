@@ -58,14 +58,21 @@ Public Class McpTests
                      "{'jsonrpc':'2.0','id':5,'method':'tools/call','params':{'name':'no_such_tool'}}",
                      "{'jsonrpc':'2.0','id':6,'method':'tools/call'}")
         Assert.Equal("CalmetoMCP", a(0)("result")("serverInfo")("name").ToString())
+        Assert.Equal(JTokenType.Object, a(0)("result")("capabilities")("tools").Type)
+        Assert.Equal(JTokenType.Object, a(0)("result")("capabilities")("prompts").Type)
         Assert.Null(a(1))
         Assert.Equal(2, a(2)("id").Value(Of Integer))
         Assert.Contains("get_validation_results", a(2)("result")("tools").Select(Function(t) t("name").ToString()))
         Assert.Equal(10, a(2)("result")("tools").Count())
         Assert.Equal(6, a(3)("result")("prompts").Count())
         Assert.Equal(-32601, a(4)("error")("code").Value(Of Integer))
+        Assert.Equal(5, a(5)("id").Value(Of Integer))
+        Assert.Equal(-32602, a(5)("error")("code").Value(Of Integer))
         Assert.Equal("Unknown tool no_such_tool", a(5)("error")("message").ToString())
         Assert.Equal(-32603, a(6)("error")("code").Value(Of Integer))
+        For Each p In a(3)("result")("prompts")
+            Assert.NotNull(Talk("{'jsonrpc':'2.0','id':9,'method':'prompts/get','params':{'name':'" & p("name").ToString() & "'}}")(0)("result"))
+        Next
     End Sub
 
     <Theory>

@@ -54,13 +54,16 @@ Public Class ModelBotTests
     Public Sub PostedTranches_AddTheirDebtItems()
         Dim app = ModelWindow()
         Dim project = app.MainScreen.Project
-        AIManager.addDebtInstruments(project, Post("[{""name"":""Senior debt"",""currency"":""EUR"",""repaymentProfile"":""Flat"",""repaymentPeriod"":18,""dSRA"":{""NumberOfMonthsOfDebtService"":6}}]"), app, started.Excel)
+        AIManager.addDebtInstruments(project, Post("[{""name"":""Senior debt"",""currency"":""EUR"",""repaymentProfile"":""Flat"",""repaymentPeriod"":18,""pariPasuDrawdown"":25,""dSRA"":{""NumberOfMonthsOfDebtService"":6}}]"), app, started.Excel)
         Dim balance = project.FindEqnNodeByName("Senior debt balance", False)
         Assert.True(balance.IsBalance)
         Assert.Equal("BEG() + [Senior debt drawdown] - [Senior debt repayment]", balance.EquationLocal)
         Assert.Equal("EUR", balance.Units.ExternalRepresentation())
         Assert.Contains("[Senior debt quantum] / [Senior debt repayment period]", project.FindEqnNodeByName("Senior debt repayment", False).EquationLocal)
         Assert.Equal("6", project.FindEqnNodeByName("Senior debt DSRA months", False).EquationLocal)
+        ' A 25% share of the total drawdown is stored as a fraction.
+        Assert.Equal("[Total debt drawdown] * [Senior debt share of drawdowns]", project.FindEqnNodeByName("Senior debt drawdown", False).EquationLocal)
+        Assert.Equal("0.25", project.FindEqnNodeByName("Senior debt share of drawdowns", False).EquationLocal)
         Assert.True(project.FindEqnNodeByName("Senior debt quantum", False).IsPlaceholder)
     End Sub
 

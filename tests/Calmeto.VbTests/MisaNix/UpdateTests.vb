@@ -12,8 +12,10 @@ Public Class UpdateTests
     Private ReadOnly folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
     Private ReadOnly port As Integer
     Private server As Process
+    Private ReadOnly started As StartedAddin
 
     Public Sub New(started As StartedAddin)
+        Me.started = started
         Dim l As New TcpListener(IPAddress.Loopback, 0)
         l.Start()
         port = CType(l.LocalEndpoint, IPEndPoint).Port
@@ -48,6 +50,15 @@ Public Class UpdateTests
             Assert.Equal("", updateHandler.UpdateURL)
             Assert.Contains(logged, StartedAddin.LogSince(before))
         End If
+    End Sub
+
+    <Fact>
+    Public Sub CheckForUpdates_WithTheServerDown_OffersNothingAndSaysNothing()
+        updateHandler.UpdateURL = "http://127.0.0.1:9/files/stale.msi"
+        Dim before = started.Excel.StatusBar
+        started.OnUI(Sub() started.Addin.RibbonButtons.First(Function(b) b.Caption = "Check for updates").Click())
+        Assert.Equal(before, started.Excel.StatusBar)
+        Assert.Equal("", updateHandler.UpdateURL)
     End Sub
 
     <Fact>

@@ -102,13 +102,16 @@ Public Class SheetCommandsTests
         Dim keep = Console.Error
         Console.SetError(alerts)
         Try
-            Click("Import selected sheets")
             Dim file = OpenBook("Sheet one,Revenue,Costs", "Sheet two,Revenue,Tax").FullName
+            Click("Import selected sheets")
+            ' Again, now that each repeated label carries a comment, both sheets selected anew.
+            For i = 1 To 2
+                CType(started.Excel.ActiveWorkbook.Worksheets(i), Worksheet).Select(i = 1)
+            Next
             Click("Import selected sheets")
         Finally
             Console.SetError(keep)
         End Try
-        Assert.Contains("There is no workbook open.", alerts.ToString())
         Assert.Contains("Finished importing the selected sheet(s)", alerts.ToString())
         Dim book = started.Excel.ActiveWorkbook
         Assert.False(IO.File.Exists(Path.ChangeExtension(book.FullName, ".xlsm")))

@@ -1,4 +1,4 @@
-// Grid's addition to the engine stand-in: the engine's helper for defined-name text (005 calls it).
+// Stand-in for the engine's helper for defined-name text (namedRangeHelper): what a name cannot hold becomes "_".
 namespace ModelMakerEngine
 {
     public static partial class namedRangeHelper
