@@ -70,9 +70,8 @@ Public Class McpTests
         Assert.Equal(-32602, a(5)("error")("code").Value(Of Integer))
         Assert.Equal("Unknown tool no_such_tool", a(5)("error")("message").ToString())
         Assert.Equal(-32603, a(6)("error")("code").Value(Of Integer))
-        For Each p In a(3)("result")("prompts")
-            Assert.NotNull(Talk("{'jsonrpc':'2.0','id':9,'method':'prompts/get','params':{'name':'" & p("name").ToString() & "'}}")(0)("result"))
-        Next
+        Dim getEachListed = a(3)("result")("prompts").Select(Function(p) "{'jsonrpc':'2.0','id':9,'method':'prompts/get','params':{'name':'" & p("name").ToString() & "'}}").ToArray()
+        Assert.All(Talk(getEachListed), Sub(answer) Assert.NotNull(answer("result")))
     End Sub
 
     <Theory>
