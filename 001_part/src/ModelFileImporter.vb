@@ -48,7 +48,7 @@ Friend Module ModelFileImporter
 				' Handle .xlsx file
 				Dim s_sheetFiles = SaveWorkbookAsCSV(filePath)
 				For Each kvp As KeyValuePair(Of String, String) In s_sheetFiles
-					s_sFile.Append($"Worksheet: {kvp.Key}")
+					s_sFile.AppendLine($"Worksheet: {kvp.Key}")
 					s_sFile.AppendLine(ReadAllTextFile(kvp.Value))
 				Next
 				sFile = s_sFile.ToString()

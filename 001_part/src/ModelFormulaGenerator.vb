@@ -12,7 +12,8 @@ Module ModelFormulaGenerator
 
 	Private Sub WriteComponents(amyWrapper As AmyWrapperBase, project As IProject, clearOutput As Action(Of String), onOutput As Action(Of String))
 #If DebugPromptAgents = False Then
-		' The Try wraps the whole loop, so one failure stops all remaining components.
+		' The Try wraps the whole loop, so one failure stops all remaining components and goes on to
+		' the caller.
 		Try
 #End If
 		For Each pair In ModelFileImporter.CollectPlaceholderMeanings(project, True, True)
@@ -28,6 +29,7 @@ Module ModelFormulaGenerator
 #If DebugPromptAgents = False Then
 		Catch ex As Exception
 			Debugger.Break()
+			Throw
 		End Try
 #End If
 	End Sub

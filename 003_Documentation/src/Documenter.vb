@@ -188,7 +188,7 @@ Public Class Documenter
 
             Dim valueString As String = values.ToString
 
-            Return Left(valueString, Len(valueString) - 4)
+            Return Left(valueString, Len(valueString) - 2)
 
         Else
 
@@ -266,101 +266,103 @@ Public Class Documenter
         Dim tRow As Integer = 2
 
         ' The calculation mode is read before it is switched to manual, so the user's setting can
-        ' be restored at the end.
+        ' be restored at the end, also when the export fails.
         Dim oldCalcState As XlCalculation = _xlApp.Calculation
         ' The third argument is only read when turning updating back on, so Nothing is harmless
         ' here.
         screenUpdatingAndCalculationOn(_xlApp, False, Nothing)
-        Dim activeXLS As Excel.Worksheet
+        Try
+            Dim activeXLS As Excel.Worksheet
 
-        ' Sheets cannot be added to a workbook with a protected structure, so the output goes to a
-        ' new workbook.
-        If _xlApp.ActiveWorkbook.ProtectStructure Then
-            activeXLS = _xlApp.Workbooks.Add.ActiveSheet
-        Else
-            activeXLS = _xlApp.ActiveWorkbook.Worksheets.Add
-        End If
+            ' Sheets cannot be added to a workbook with a protected structure, so the output goes to a
+            ' new workbook.
+            If _xlApp.ActiveWorkbook.ProtectStructure Then
+                activeXLS = _xlApp.Workbooks.Add.ActiveSheet
+            Else
+                activeXLS = _xlApp.ActiveWorkbook.Worksheets.Add
+            End If
 
 
-        With activeXLS
+            With activeXLS
 
-            .Name = getUnusedWorksheetName("Documentation", activeXLS.Parent)
+                .Name = getUnusedWorksheetName("Documentation", activeXLS.Parent)
 
-            With .Cells(1, 1)
-                .Value = "Group"
-                .Font.Bold = True
-            End With
+                With .Cells(1, 1)
+                    .Value = "Group"
+                    .Font.Bold = True
+                End With
 
-            With .Cells(1, 2)
-                .Value = "Variable name"
-                .Font.Bold = True
-            End With
+                With .Cells(1, 2)
+                    .Value = "Variable name"
+                    .Font.Bold = True
+                End With
 
-            With .Cells(1, 3)
-                .Value = "Formula/ Value"
-                .Font.Bold = True
-            End With
+                With .Cells(1, 3)
+                    .Value = "Formula/ Value"
+                    .Font.Bold = True
+                End With
 
-            With .Cells(1, 4)
-                .Value = "Units"
-                .Font.Bold = True
-            End With
+                With .Cells(1, 4)
+                    .Value = "Units"
+                    .Font.Bold = True
+                End With
 
-            Dim shortFormat As String = System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern
+                Dim shortFormat As String = System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern
 
-            Dim tUnit As IUnit
+                Dim tUnit As IUnit
 
-            For Each tVariable In myVariables.EquationNodes
+                For Each tVariable In myVariables.EquationNodes
 
-                If variableShouldBeDocumented(tVariable) Then
+                    If variableShouldBeDocumented(tVariable) Then
 
-                    .Cells(tRow, 1).Value = tVariable.Group.Name
-                    .Cells(tRow, 2).Value = tVariable.Name
+                        .Cells(tRow, 1).Value = tVariable.Group.Name
+                        .Cells(tRow, 2).Value = tVariable.Name
 
-                    .Cells(tRow, 3).Value = tVariable.EquationDRATAREXInternal
+                        .Cells(tRow, 3).Value = tVariable.EquationDRATAREXInternal
 
-                    ' Date values are shown with the current culture's short date pattern rather
-                    ' than as serial numbers.
-                    If tVariable.IsDate Then
-                        .Cells(tRow, 3).NumberFormat = shortFormat
+                        ' Date values are shown with the current culture's short date pattern rather
+                        ' than as serial numbers.
+                        If tVariable.IsDate Then
+                            .Cells(tRow, 3).NumberFormat = shortFormat
+                        End If
+
+                        tUnit = tVariable.Units
+
+                        If tUnit Is Nothing Then
+                            .Cells(tRow, 4).Value = ""
+                        Else
+                            .Cells(tRow, 4).Value = tUnit.ExternalRepresentation
+                        End If
+
+                        tRow += 1
+
                     End If
 
-                    tUnit = tVariable.Units
+                Next
 
-                    If tUnit Is Nothing Then
-                        .Cells(tRow, 4).Value = ""
-                    Else
-                        .Cells(tRow, 4).Value = tUnit.ExternalRepresentation
+                With .Cells(1, 1)
+                    ' The columns are autofitted first, and the loop below then caps any wider column
+                    ' at _maxColumnWidth.
+                    .Resize(tRow, 4).EntireColumn.AutoFit()
+                    ' Rows below the header row are sorted by the Group column.
+                    .Resize(tRow, 4).Sort(.Resize(tRow, 1), XlSortOrder.xlAscending, Header:=XlYesNoGuess.xlYes)
+                End With
+
+                Dim tCol As Integer
+
+                For tCol = 1 To 4
+                    If CDbl(.Cells(1, tCol).ColumnWidth) > _maxColumnWidth Then
+                        .Cells(1, tCol).EntireColumn.ColumnWidth = _maxColumnWidth
                     End If
+                    .Cells(1, tCol).EntireColumn.HorizontalAlignment = XlHAlign.xlHAlignLeft
+                Next
 
-                    tRow += 1
-
-                End If
-
-            Next
-
-            With .Cells(1, 1)
-                ' The columns are autofitted first, and the loop below then caps any wider column
-                ' at _maxColumnWidth.
-                .Resize(tRow, 4).EntireColumn.AutoFit()
-                ' Rows below the header row are sorted by the Group column.
-                .Resize(tRow, 4).Sort(.Resize(tRow, 1), XlSortOrder.xlAscending, Header:=XlYesNoGuess.xlYes)
             End With
 
-            Dim tCol As Integer
-
-            For tCol = 1 To 4
-                If CDbl(.Cells(1, tCol).ColumnWidth) > _maxColumnWidth Then
-                    .Cells(1, tCol).EntireColumn.ColumnWidth = _maxColumnWidth
-                End If
-                .Cells(1, tCol).EntireColumn.HorizontalAlignment = XlHAlign.xlHAlignLeft
-            Next
-
-        End With
-
-        screenUpdatingAndCalculationOn(_xlApp, True, oldCalcState)
-
-        Return activeXLS
+            Return activeXLS
+        Finally
+            screenUpdatingAndCalculationOn(_xlApp, True, oldCalcState)
+        End Try
 
     End Function
 

@@ -61,6 +61,7 @@ Class PPTTemplateHandler
         Dim eqnSmartArt As Microsoft.Office.Interop.PowerPoint.Shape = getSmartArt(outSlide, EquationDiagramName)
 
         If eqnTextObj Is Nothing OrElse nameTextObj Is Nothing OrElse unitTextObj Is Nothing OrElse eqnSmartArt Is Nothing Then
+            outSlide.Delete()
             Return Nothing
         End If
 
@@ -301,7 +302,7 @@ Class PPTTemplateHandler
                                 , MsoSmartArtNodeType.msoSmartArtNodeTypeDefault
                                 ) = False Then
                     Telemetry.SubmitIssue("Could not add node to smart art, level " & currDepth & " item name " & textTree.Name, Nothing)
-                    Return True
+                    Exit For
                 End If
             Next
 

@@ -20,7 +20,7 @@ Public Class PresentationWrapper
             _pres = _pptApp.Presentations.Open(pptTemplateFile, MsoTriState.msoTrue, MsoTriState.msoTrue, _
                                               MsoTriState.msoTrue)
             ' Any slide count other than one is treated as an open failure. The exception is
-            ' caught below and leaves _pptOK False.
+            ' caught below, which closes what was opened and leaves _pptOK False.
             If _pres.Slides.Count = 1 Then
                 _templateSlide = _pres.Slides(1)
             Else
@@ -28,6 +28,8 @@ Public Class PresentationWrapper
             End If
             _pptOK = True
         Catch ex As Exception
+            If _pres IsNot Nothing Then _pres.Close()
+            If _pptApp IsNot Nothing Then _pptApp.Quit()
             _pptOK = False
         End Try
     End Sub

@@ -22,18 +22,29 @@ Friend Module WordLateBinding
             xlApp.EnableEvents = True
             Return False
         End If
-        Dim docNew As NetOffice.WordApi.Document = WrdApp.Documents.Add
-        docNew.PageSetup.Orientation = NetOffice.WordApi.Enums.WdOrientation.wdOrientLandscape
-        sourceRange.Copy()
-        ' The range arrives through the clipboard. The False arguments paste it unlinked, keeping
-        ' Excel formatting and without RTF.
-        docNew.Range.PasteExcelTable(False, False, False)
-        docNew.Range.ParagraphFormat.SpaceAfter = 0
-        ' The document was just created empty, so the pasted table is always table 1.
-        Dim tabWord As NetOffice.WordApi.Table = docNew.Tables.Item(1)
-        ' Stretches the table to the width of the landscape page.
-        tabWord.AutoFitBehavior(NetOffice.WordApi.Enums.WdAutoFitBehavior.wdAutoFitWindow)
-        SetTableBorders(WrdApp.Options, tabWord)
+        Dim docNew As NetOffice.WordApi.Document
+        Dim tabWord As NetOffice.WordApi.Table
+        ' A failed copy, paste or table lookup closes Word and gives Excel its settings back.
+        Try
+            docNew = WrdApp.Documents.Add
+            docNew.PageSetup.Orientation = NetOffice.WordApi.Enums.WdOrientation.wdOrientLandscape
+            sourceRange.Copy()
+            ' The range arrives through the clipboard. The False arguments paste it unlinked, keeping
+            ' Excel formatting and without RTF.
+            docNew.Range.PasteExcelTable(False, False, False)
+            docNew.Range.ParagraphFormat.SpaceAfter = 0
+            ' The document was just created empty, so the pasted table is always table 1.
+            tabWord = docNew.Tables.Item(1)
+            ' Stretches the table to the width of the landscape page.
+            tabWord.AutoFitBehavior(NetOffice.WordApi.Enums.WdAutoFitBehavior.wdAutoFitWindow)
+            SetTableBorders(WrdApp.Options, tabWord)
+        Catch ex As Exception
+            WrdApp.Quit(False)
+            xlApp.DisplayAlerts = True
+            xlApp.ScreenUpdating = True
+            xlApp.EnableEvents = True
+            Return False
+        End Try
         ' The source worksheet is consumed, so callers must not use sht after this call.
         sht.Delete()
         xlApp.DisplayAlerts = True

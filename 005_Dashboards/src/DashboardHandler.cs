@@ -196,8 +196,8 @@ namespace Dashboards
                 // Remove the 2 cell array.
                 rng.Clear();
 
-                // Now reinstate the formula as an array on the single cell.
-                rng.FormulaR1C1 = f;
+                // Now reinstate the formula on the single cell.
+                cell.FormulaR1C1 = f;
                 return true;
             }
             catch (Exception ex)
@@ -446,8 +446,9 @@ namespace Dashboards
             //Turn off screen updating, displayalerts and calculation
             bool bDisplayAlerts = app.tryGetDisplayAlerts(false) ?? true;
             bool bUpdate = app.tryGetUpdating(false) ?? true;
-            XlCalculation i = app.tryGetCalculation(false) ?? XlCalculation.xlCalculationManual;
+            XlCalculation i = app.tryGetCalculation(false) ?? XlCalculation.xlCalculationAutomatic;
 
+            Workbook newBook = null;
             try
             {
                 app.trySetDisplayAlerts(false, false);
@@ -460,7 +461,6 @@ namespace Dashboards
 
                 //Open the new copy
                 string pwFound = (string)activeWorkbook.Password;
-                Workbook newBook;
                 if (activeWorkbook.HasPassword)
                 {
                     newBook = app.Workbooks.Open(savePath, false, false, activeWorkbook.FileFormat, pwFound);
@@ -518,6 +518,12 @@ namespace Dashboards
 
                 newBook.Save();
                 newBook.Close();
+            }
+            catch
+            {
+                // The copy is closed unsaved, so the file is not held open.
+                newBook?.Close(false);
+                throw;
             }
             finally
             {

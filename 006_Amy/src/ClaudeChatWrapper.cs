@@ -102,6 +102,9 @@ internal abstract class ClaudeChatWrapper : AmyWrapperBase
             }
             else if (role == ChatMessageRole.User.ToString())
             {
+                // After a reply the user's text opens a new human turn.
+                if (i > 0 && messages[i - 1].Role == ChatMessageRole.Assistant)
+                    sb.Append($"{HumanSalutation} ");
                 sb.AppendLine($"{message.Content}");
             }
             else if (role == ChatMessageRole.Assistant.ToString())

@@ -194,6 +194,7 @@ internal sealed class OpenAiChatWrapper : AmyWrapperBase
     {
         this.conversation.AppendUserInput(userInput);
         this.conversation.StreamResponseFromChatbotAsync(PrintInBackForesight).Wait();
+        this.AppendCompletionText(string.Empty, true);
     }
 
     public override string ListOfFormulas()

@@ -114,13 +114,14 @@ You will offer to explain any part or section of it, or to highlight any issues 
                 switch (AmyType) 
                 {
                     case AmyType.FromTranscript:
-                        return nameof(_initialAmyresponseFromTranscript);
+                        return _initialAmyresponseFromTranscript;
                     case AmyType.FromDocument:
-                        return nameof(_initialAmyresponseFromDocument);
+                        return _initialAmyresponseFromDocument;
                     case AmyType.EditModel:
-                        return nameof(_initialAmyresponseBuilder);
+                        return _initialAmyresponseBuilder;
                     case AmyType.AnalyseModel:
-                        return nameof(_initialAmyresponseReview);                    
+                    case AmyType.ReviewModel:
+                        return _initialAmyresponseReview;                    
                     default: throw new InvalidOperationException();
                 }
             }
@@ -149,11 +150,11 @@ You will offer to explain any part or section of it, or to highlight any issues 
         }
 
 
-        internal void AppendCompletionText(string m)
+        internal void AppendCompletionText(string m, bool isLast = false)
         {
 
             _bufferThis += m;
-            if (_bufferThis.Length > _bufferLength)
+            if (_bufferThis.Length > _bufferLength || (isLast && _bufferThis.Length > 0))
             {
                 string text = _bufferThis;
                 _bufferThis = string.Empty;

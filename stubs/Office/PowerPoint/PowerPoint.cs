@@ -25,6 +25,8 @@ namespace Microsoft.Office.Interop.PowerPoint
         public int HWND => 0;
         public PpWindowState WindowState { get; set; } = PpWindowState.ppWindowNormal;
         public CommandBars CommandBars { get; } = new CommandBars();
+        /// <summary>No process runs here, so there is nothing to end.</summary>
+        public void Quit() { }
     }
 
     public partial class Presentations
@@ -96,6 +98,7 @@ namespace Microsoft.Office.Interop.PowerPoint
         public Slides Slides { get; }
         public SectionProperties SectionProperties { get; } = new SectionProperties();
         public PageSetup PageSetup { get; } = new PageSetup();
+        public void Close() => Slides.List.Clear();
     }
 
     public partial class PageSetup
@@ -156,6 +159,7 @@ namespace Microsoft.Office.Interop.PowerPoint
             return new SlideRange(new List<Slide> { copy });
         }
         public void Select() => _pres.Selected = this;
+        public void Delete() => _pres.Slides.List.Remove(this);
     }
 
     public partial class Presentation { internal Slide Selected; }

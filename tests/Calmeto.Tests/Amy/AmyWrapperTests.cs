@@ -122,6 +122,13 @@ namespace Calmeto.Tests.Amy
         }
 
         [Fact]
+        public void InitialAmyGreeting_IsTheGreetingOfTheType()
+        {
+            AIWrapperFactory.SetAPIKey(LLMToUse.ClaudeSonnet4_5, "test-key");
+            Assert.Equal("I'm here today to review the current Calmeto model.", AIWrapperFactory.AI(AmyType.ReviewModel, d => new Project()).InitialAmyGreeting);
+        }
+
+        [Fact]
         public void GetResponseAsync_StreamsTheAnswerInPieces_AndKeepsItWhole()
         {
             AmyWrapperBase amy = NewAmy();
@@ -130,7 +137,7 @@ namespace Calmeto.Tests.Amy
             const string ask = "please write [Revenue] = [Units sold] * [Price per unit] and [Costs] = [Staff costs] + [Rent] for me";
             amy.GetResponseAsync(ask);
             Assert.True(pieces.Count > 1);
-            Assert.StartsWith(string.Concat(pieces), "You asked: " + ask);
+            Assert.Equal("You asked: " + ask, string.Concat(pieces));
             Assert.Equal("You asked: " + ask, amy.PreviousResponse());
         }
     }

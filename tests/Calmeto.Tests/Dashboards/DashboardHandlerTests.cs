@@ -77,6 +77,7 @@ namespace Calmeto.Tests.Dashboards
             var cell = book.Worksheets["Dashboard"].Cells["B2"];
             Assert.False(cell.HasArray);
             Assert.Equal("=Cash", cell.Formula);
+            Assert.Equal("", book.Worksheets["Dashboard"].Cells["C2"].Formula);
         }
 
         [Theory]

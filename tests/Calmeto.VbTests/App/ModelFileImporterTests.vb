@@ -138,6 +138,8 @@ Namespace App
                 Assert.EndsWith("please just write the formula for Tax and nothing else for me.", outputs(0))
                 Assert.EndsWith("please just write the formula for Rent and nothing else for me.", outputs(1))
             End Using
+            ' With the server gone the failed request reaches the caller.
+            Assert.ThrowsAny(Of Exception)(Sub() ModelFormulaGenerator.Generate(AIWrapperFactory.AI(AmyType.EditModel, Function(d) Nothing), ReportProject(), Sub(s) Return, Sub(s) Return))
         End Sub
 
         <Theory>

@@ -57,6 +57,9 @@ Public Class DocumenterTests
     <Fact>
     Public Sub DocumentInXL_PicksAnUnusedNameAndANewBookWhenTheStructureIsProtected()
         Dim xl As New Application
+        ' With no workbook open the export fails and gives Excel its settings back.
+        Assert.ThrowsAny(Of Exception)(Function() Documenter.DocumentInXL(xl, MakeModel(), False))
+        Assert.True(xl.ScreenUpdating AndAlso xl.Calculation = XlCalculation.xlCalculationAutomatic)
         Dim book = xl.Workbooks.Add()
         Assert.Equal("Documentation", Documenter.DocumentInXL(xl, MakeModel(), False).Name)
         Assert.Equal("Documentation_1", Documenter.DocumentInXL(xl, MakeModel(), False).Name)
