@@ -113,8 +113,8 @@ Friend NotInheritable Class CalmetoSession
 
             ' The dirty-model prompt only matters when replacing. Adding to the open model
             ' keeps its changes.
-            If AppContainer.ActiveContainer IsNot Nothing _
-                    AndAlso AppContainer.ActiveContainer.MainScreen.Project.Dirty _
+            If CurrentProject() IsNot Nothing _
+                    AndAlso CurrentProject().Dirty _
                     AndAlso Not userAgreesToCloseUnsavedModel() Then
                 ' That WAS the user's answer, no more shall be said
                 Return "the open model has unsaved changes, and the user chose to keep it"

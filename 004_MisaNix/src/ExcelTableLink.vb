@@ -71,7 +71,7 @@ Module ExcelTableLink
         destCell.Formula = "=" & tblname & "[[#Totals],[" & SelectedColumn & "]]"
       Case TableCellType.DataCell
         If IsNumeric(SelectedCellInColumnToLookupOn.Value()) Then
-          destCell.Formula = "=SUMIFS(" & tblname & "[[#All],[" & ColumnToLookupOn & "]], " & tblname & "[[#All],[" & SelectedColumn & "]],""" & sourceCell.Value & """)"
+          destCell.Formula = "=SUMIFS(" & tblname & "[[#All],[" & ColumnToLookupOn & "]], " & tblname & "[[#All],[" & SelectedColumn & "]],""" & Replace(sourceCell.Value, """", """""") & """)"
         Else
           destCell.Formula = "=" & SelectedCellInColumnToLookupOn.Address(False, False, XlReferenceStyle.xlA1, True)
         End If

@@ -25,6 +25,8 @@ Partial Friend Class AIManager
                                 command.Execute(blueprint)
                             End Sub)
         Catch ex As Exception
+            ModelMakerEngine.Telemetry.SubmitException(ex, jsonText)
+            ModelMaker.Messaging.ShowAlert("There was a problem reading the AI's description of the model. I've reported the issue and the Calmeto team are working on a fix")
         End Try
     End Sub
 

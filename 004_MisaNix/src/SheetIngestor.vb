@@ -18,7 +18,7 @@ Imports UINext.Views.UserControls
 
 Class SheetIngestor
     ''' <summary>
-    ''' Round-trips the Excel workbook through a macro-enabled copy beside it so SpreadsheetGear can
+    ''' Round-trips the Excel workbook through a macro-enabled copy in the temp folder so SpreadsheetGear can
     ''' read it, then reopens the original in Excel. Returns Nothing when the copy cannot be opened.
     ''' </summary>
     Friend Shared Function GetExcelBookInSSGear(activeBook As Workbook) As IWorkbook
@@ -36,7 +36,7 @@ Class SheetIngestor
         Dim mExcelApp = activeBook.Application
         ' Captured before SaveAs, which repoints the workbook at the .xlsm path.
         Dim mWBpath = activeBook.FullName
-        Dim mFilePath = Path.ChangeExtension(mWBpath, ".xlsm")
+        Dim mFilePath = Path.ChangeExtension(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName()), ".xlsm")
         activeBook.SaveAs(mFilePath, XlFileFormat.xlOpenXMLWorkbookMacroEnabled)
         ' After SaveAs the open Excel workbook is the copy, so this closes the copy before
         ' SpreadsheetGear opens it.
@@ -156,7 +156,7 @@ Class SheetIngestor
         'mark the duplicates in yellow
         Try
             ' The first COM error ends marking, and the remaining entries get no comment.
-            markDuplicates(duplicates, ExcelApp.ActiveWorkbook)
+            markDuplicates(duplicates, ExcelApp.Workbooks(Path.GetFileName(originalFilePath)))
         Catch no As NetOfficeCOMException
             'We get here if the name is same as a builtin name, we just want to ignore these
             Telemetry.SubmitException(no, Nothing)
@@ -191,8 +191,8 @@ Class SheetIngestor
             Dim commentBody = kvp.Key & " is repeated at: " & builder.ToString
             For Each item In kvp.Value
                 Dim ws As Worksheet = sheets(item.WorksheetName)
-                ' Excel's AddComment fails on a cell that already has a comment.
-                ws.Range("A" & item.RowNumber).AddComment(commentBody)
+                ' Excel's AddComment fails on a cell that already has a comment, so that cell keeps its own.
+                If ws.Range("A" & item.RowNumber).Comment Is Nothing Then ws.Range("A" & item.RowNumber).AddComment(commentBody)
             Next
         Next
     End Sub
@@ -282,7 +282,7 @@ Class SheetIngestor
         End If
         Dim wks As IWorkbookSet = SpreadsheetGear.Factory.GetWorkbookSet
         ' The check runs on a copy in the temp folder, and the original is only saved.
-        Dim copyFile = IO.Path.ChangeExtension(IO.Path.GetTempFileName, ".xlsm")
+        Dim copyFile = IO.Path.ChangeExtension(IO.Path.Combine(IO.Path.GetTempPath, IO.Path.GetRandomFileName), ".xlsm")
         bk.Save()
         ' Captured after Save but before SaveAs repoints FullName at the copy.
         Dim originalFile = bk.FullName
@@ -307,7 +307,7 @@ Class SheetIngestor
             End If
         Finally
             ' Reopens the original whether the check finished, was cancelled or threw. The issues
-            ' sheet then moves in front of its first sheet.
+            ' sheet then moves in front of its first sheet. Then the copy is closed and deleted.
             If Not originalFile = "" Then
                 Dim bk2 As Workbook
                 If needsPassword Then
@@ -317,6 +317,8 @@ Class SheetIngestor
                 End If
                 If issuesSheet IsNot Nothing Then issuesSheet.Move(bk2.Worksheets(1))
             End If
+            wks.Workbooks.Close()
+            IO.File.Delete(copyFile)
         End Try
 
     End Sub

@@ -43,7 +43,7 @@ Class WorkbookLabelChecker
     End Sub
 
     Private Sub addLabelsOneSheet(allLabels As MultiValueDictionary(Of String, SheetRowRef), tSheet As IWorksheet, labelColumn As Integer, firstTimeRow As Integer)
-        Dim rowCount = tSheet.UsedRange.RowCount
+        Dim rowCount = tSheet.UsedRange.RowCount + tSheet.UsedRange.Row
         Dim sheetName = tSheet.Name
 
 

@@ -106,7 +106,7 @@ Friend Class telemetryHandler
         If installedAddIns Is Nothing Then Return ""
         Dim addInNames As New Text.StringBuilder
         For Each ai In installedAddIns
-            addInNames.Append(ai.Name & " : " & ai.FullName)
+            addInNames.Append(ai.Name & " : " & ai.FullName & "; ")
         Next
         Return addInNames.ToString
     End Function

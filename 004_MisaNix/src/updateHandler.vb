@@ -44,9 +44,8 @@ Friend NotInheritable Class updateHandler
     End Property
 
     Friend Shared Sub deployMSIUpdate(xlApp As NetOffice.ExcelApi.Application)
-        closeAllWorkbooks(xlApp)
         Dim updateFileLocation As String = DownloadedUpdateFile(UpdateURL)
-        If Not String.IsNullOrEmpty(updateFileLocation) Then
+        If Not String.IsNullOrEmpty(updateFileLocation) AndAlso closeAllWorkbooks(xlApp) Then
             System.Diagnostics.Process.Start(updateFileLocation)
             xlApp.Quit()
             xlApp.Dispose()
@@ -55,9 +54,9 @@ Friend NotInheritable Class updateHandler
 
     Private Shared Function closeAllWorkbooks(excelApp As NetOffice.ExcelApi.Application) As Boolean
         For Each wb As NetOffice.ExcelApi.Workbook In excelApp.Workbooks
-            If wb.ReadOnly OrElse wb.Path = "" Then
+            If wb.ReadOnly Then
                 wb.Close(False)
-            Else
+            ElseIf wb.Path <> "" Then
                 wb.Close(True)
             End If
         Next
@@ -156,7 +155,7 @@ Friend NotInheritable Class updateHandler
             DeserializeObject(Of response)(content.ReadAsStringAsync().Result)
         _latestVersion = resp.version
         Telemetry.SubmitLog($"The server says that the latest version is {_latestVersion}")
-        If isLaterVersionThan(_latestVersion, currentVersion) Then
+        If _latestVersion IsNot Nothing AndAlso resp.files?.Count > 0 AndAlso isLaterVersionThan(_latestVersion, currentVersion) Then
             Return resp.files(0).url
         Else
             Return ""
@@ -167,7 +166,7 @@ Friend NotInheritable Class updateHandler
 
     Friend Shared Function DownloadedUpdateFile(fromURL As String) As String
         Dim previousSecurityProtocol As SecurityProtocolType
-        Dim toLocation As String = Path.ChangeExtension(Path.GetTempFileName, "msi")
+        Dim toLocation As String = Path.ChangeExtension(Path.Combine(Path.GetTempPath, Path.GetRandomFileName), "msi")
         Using webClient As New Net.WebClient
             Try
                 previousSecurityProtocol = ServicePointManager.SecurityProtocol
@@ -255,7 +254,7 @@ Friend NotInheritable Class updateHandler
             responseTask.Wait()
         Catch ex As Exception
             Telemetry.SubmitIssue("There was a problem with accessing the Internet: " & ex.Message)
-            Return Nothing
+            If responseTask.Exception Is Nothing Then Return Nothing
         End Try
 
         Dim ae As AggregateException = responseTask.Exception

@@ -163,6 +163,9 @@ namespace NetOffice.ExcelApi
             return true;
         }
 
+        /// <summary>The first cell's comment, or null.</summary>
+        public Comment Comment => Cell.HasComment ? new Comment(this[1]) : null;
+
         /// <summary>Comments the first cell; a cell that has a comment already refuses.</summary>
         public Comment AddComment(object Text = null)
         {

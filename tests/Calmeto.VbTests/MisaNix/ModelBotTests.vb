@@ -68,10 +68,12 @@ Public Class ModelBotTests
     End Sub
 
     <Fact>
-    Public Sub MalformedTranches_AreReported()
+    Public Sub MalformedTranchesAndBlueprints_AreReported()
         Dim before = StartedAddin.LogEnd()
         Dim app = ModelWindow()
         AIManager.addDebtInstruments(app.MainScreen.Project, "[{""name"":", app, started.Excel)
         Assert.Contains("[{""name"":", StartedAddin.LogSince(before))
+        AIManager.BuildModelFromJSON("{""Items"":[{""Name"":", app, started.Excel)
+        Assert.Contains("{""Items"":[{""Name"":", StartedAddin.LogSince(before))
     End Sub
 End Class

@@ -37,7 +37,6 @@ Public Class UpdateTests
     <InlineData("99.0.0.0", "windows", "99.0.0.0", "")>
     <InlineData("0.0.1.0", "windows", "0.0.1.0", "")>
     <InlineData("99.0.0.0", "mac", Nothing, "The status code was NotFound")>
-    <InlineData(Nothing, Nothing, Nothing, "There was a problem with accessing the Internet")>
     Public Sub LookForUpdate_FindsOnlyANewerRelease(version As String, platform As String, latest As String, logged As String)
         If version IsNot Nothing Then Serve(version, platform)
         Dim before = StartedAddin.LogEnd()
@@ -53,28 +52,30 @@ Public Class UpdateTests
     End Sub
 
     <Fact>
-    Public Sub CheckForUpdates_WithTheServerDown_OffersNothingAndSaysNothing()
-        updateHandler.UpdateURL = "http://127.0.0.1:9/files/stale.msi"
-        Dim before = started.Excel.StatusBar
-        started.OnUI(Sub() started.Addin.RibbonButtons.First(Function(b) b.Caption = "Check for updates").Click())
-        Assert.Equal(before, started.Excel.StatusBar)
-        Assert.Equal("", updateHandler.UpdateURL)
+    Public Sub CheckForUpdates_WithTheServerDown_ReportsTheProblem()
+        Dim reported = Record.Exception(Sub() started.OnUI(Sub() started.Addin.RibbonButtons.First(Function(b) b.Caption = "Check for updates").Click()))
+        Assert.StartsWith("There was a problem accessing the update server.", reported?.GetBaseException().Message)
     End Sub
 
-    <Fact>
-    Public Sub DeployUpdate_ClosesTheWorkbooks_SavingThoseWithAPath_ThenStartsTheInstaller()
+    ''' <summary>A book never saved stays open, and an installer that does not download leaves every book open: then nothing is installed.</summary>
+    <Theory>
+    <InlineData(False, "files/setup.msi", 0)>
+    <InlineData(True, "files/setup.msi", 1)>
+    <InlineData(False, "files/none.msi", 1)>
+    Public Sub DeployUpdate_ClosesTheWorkbooks_SavingThoseWithAPath_ThenStartsTheInstaller(newBook As Boolean, file As String, left As Integer)
         Serve("99.0.0.0", "windows")
-        updateHandler.LookForUpdate(False)
+        updateHandler.UpdateURL = $"http://127.0.0.1:{port}/{file}"
         Dim xl As New NetOffice.ExcelApi.Application()
         Dim saved = Path.Combine(folder, "book.xlsx")
         xl.Workbooks.Add().SaveAs(saved)
         xl.Workbooks.Open(saved).Worksheets(1).Range("A1").Value = "kept"
-        xl.Workbooks.Add()
+        If newBook Then xl.Workbooks.Add()
         Dim started = Record.Exception(Sub() updateHandler.deployMSIUpdate(xl))
-        Assert.Equal(0, xl.Workbooks.Count)
-        Assert.Equal("kept", New NetOffice.ExcelApi.Application().Workbooks.Open(saved).Worksheets(1).Range("A1").Value)
+        Assert.Equal(left, xl.Workbooks.Count)
+        Assert.Equal("kept", If(left = 0 OrElse newBook, New NetOffice.ExcelApi.Application().Workbooks.Open(saved), xl.Workbooks(1)).Worksheets(1).Range("A1").Value)
         ' Starting a Windows installer is the host's part; under Mono it fails with the platform's error.
         If started IsNot Nothing Then Assert.IsType(Of ComponentModel.Win32Exception)(started)
+        If left > 0 Then Assert.Null(started)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

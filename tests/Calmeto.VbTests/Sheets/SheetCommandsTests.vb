@@ -45,7 +45,7 @@ Public Class SheetCommandsTests
         t.Start()
     End Sub
 
-    ''' <summary>A workbook with one sheet per argument: comma-separated labels down column A, numbers in B.</summary>
+    ''' <summary>A workbook with one sheet per argument: comma-separated labels down column A, numbers in B (none beside an empty label).</summary>
     Private Function OpenBook(ParamArray sheets As String()) As Workbook
         Dim file = Path.Combine(Path.GetTempPath(), "calmeto-" & Guid.NewGuid().ToString("N") & ".xlsx")
         Using wb As New XLWorkbook()
@@ -53,6 +53,7 @@ Public Class SheetCommandsTests
                 Dim labels = sheets(i).Split(","c)
                 Dim ws = wb.AddWorksheet("Sheet" & (i + 1))
                 For r = 0 To labels.Length - 1
+                    If labels(r) = "" Then Continue For
                     ws.Cell(r + 1, 1).Value = labels(r)
                     ws.Cell(r + 1, 2).Value = r * 10
                 Next
@@ -74,6 +75,7 @@ Public Class SheetCommandsTests
     <InlineData("Sheet one,Revenue,Costs,Revenue POS,Profit", "Sheet two,Revenue,Tax", "a", "Label|Revenue||Label with POS mismatch|Revenue POS")>
     <InlineData("Sheet one,Costs,Revenue POS,Revenue", "Sheet two,Tax", "A", "Sheet one|Costs|Revenue POS|Revenue|")>
     <InlineData("Sheet one,Revenue,Costs,Revenue POS,Profit", "Sheet two,Revenue,Tax", "", "Sheet one|Revenue|Costs|Revenue POS|Profit")>
+    <InlineData(",,,Revenue,Costs,Revenue", "Sheet two", "A", "Label|Revenue||Label with POS mismatch|")>
     Public Sub CheckSheets_ReopensTheBookWithItsIssuesInFront(sheet1 As String, sheet2 As String, column As String, firstSheet As String)
         Dim file = OpenBook(sheet1, sheet2).FullName
         Answer(column)
@@ -83,7 +85,7 @@ Public Class SheetCommandsTests
         Dim front = CType(book.Worksheets(1), Worksheet)
         Assert.Equal(firstSheet, ColumnA(front, 5))
         Assert.Equal(If(firstSheet.StartsWith("Label"), 3, 2), book.Worksheets.Count)
-        If firstSheet.StartsWith("Label") Then
+        If firstSheet.EndsWith("POS") Then
             Assert.Contains("#'Sheet1'!A2", front.Range("B2").Formula.ToString())
             Assert.Contains("#'Sheet2'!A2", front.Range("C2").Formula.ToString())
             Assert.Contains("'Sheet1'!A4", front.Range("B5").Text.ToString())
@@ -103,6 +105,9 @@ Public Class SheetCommandsTests
         Console.SetError(alerts)
         Try
             Dim file = OpenBook("Sheet one,Revenue,Costs", "Sheet two,Revenue,Tax").FullName
+            ' The user's own note on a repeated label, and a macro-enabled book of the same name beside it.
+            CType(started.Excel.ActiveWorkbook.Worksheets(1), Worksheet).Range("A2").AddComment("my note")
+            IO.File.WriteAllText(Path.ChangeExtension(file, ".xlsm"), "my macros")
             Click("Import selected sheets")
             ' Again, now that each repeated label carries a comment, both sheets selected anew.
             For i = 1 To 2
@@ -114,7 +119,7 @@ Public Class SheetCommandsTests
         End Try
         Assert.Contains("Finished importing the selected sheet(s)", alerts.ToString())
         Dim book = started.Excel.ActiveWorkbook
-        Assert.False(IO.File.Exists(Path.ChangeExtension(book.FullName, ".xlsm")))
+        Assert.Equal("my macros", IO.File.ReadAllText(Path.ChangeExtension(book.FullName, ".xlsm")))
         Dim model = AppContainer.ActiveContainer
         Dim names As String() = Nothing
         model.Invoke(Sub() names = {"Revenue", "Costs", "Tax"}.Where(Function(n) model.MainScreen.Project.FindEqnNodeByName(n, False) IsNot Nothing).ToArray())
@@ -122,7 +127,7 @@ Public Class SheetCommandsTests
         For Each sheet In {"Sheet1", "Sheet2"}
             Dim note = CType(book.Worksheets(sheet), Worksheet).Comments.Single()
             Assert.Equal("$A$2", note.Parent.Address())
-            Assert.Equal("Revenue is repeated at: Sheet1!A2" & Environment.NewLine & "Sheet2!A2" & Environment.NewLine, note.Text())
+            Assert.Equal(If(sheet = "Sheet1", "my note", "Revenue is repeated at: Sheet1!A2" & Environment.NewLine & "Sheet2!A2" & Environment.NewLine), note.Text())
         Next
     End Sub
 
