@@ -191,8 +191,9 @@ Class SheetIngestor
             Dim commentBody = kvp.Key & " is repeated at: " & builder.ToString
             For Each item In kvp.Value
                 Dim ws As Worksheet = sheets(item.WorksheetName)
+                Dim cell As Range = ws.Range("A" & item.RowNumber)
                 ' Excel's AddComment fails on a cell that already has a comment, so that cell keeps its own.
-                If ws.Range("A" & item.RowNumber).Comment Is Nothing Then ws.Range("A" & item.RowNumber).AddComment(commentBody)
+                If cell.Comment Is Nothing Then cell.AddComment(commentBody)
             Next
         Next
     End Sub
