@@ -1,4 +1,4 @@
-// Example of 002_AM: column names and numbers, R1C1 to A1 in English and German letters, the
+// Example of AM: column names and numbers, R1C1 to A1 in English and German letters, the
 // error paths, and what the clipboard holds (run under Xvfb: the clipboard needs a display).
 using System;
 using AM.Interop.Excel;

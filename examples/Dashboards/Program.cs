@@ -1,4 +1,4 @@
-// Example of 005_Dashboards: a model (a plain item, an item with elements, a corkscrew balance),
+// Example of Dashboards: a model (a plain item, an item with elements, a corkscrew balance),
 // its named ranges in a workbook, and a dashboard made for it whose DRATAREXValues cells are
 // linked to those names in SpreadsheetGear and in Excel.
 using System;
