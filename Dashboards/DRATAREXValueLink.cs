@@ -85,8 +85,7 @@ namespace Dashboards
 			// against this cell's sheet.
 			wb.Activate();
 			ws.Activate();
-			var ret = (cell.Application.Evaluate(formulaChunk)).ToString();
-			return ret;
+			return cell.Application.Evaluate(formulaChunk).ToString();
 		}
 
 		private string evaluateDRATAREXValuesArg(Irony.Parsing.ParseTreeNode args, SpreadsheetGear.IRange cell)
@@ -116,8 +115,7 @@ namespace Dashboards
 				return "";
 			}
 			if (ret == null) { return ""; }
-			var sret = ret.ToString();
-			return sret;
+			return ret.ToString();
 		}
 
 		internal DRATAREXValueLink(IProject proj,
