@@ -46,8 +46,8 @@ namespace Dashboards
 			if (proj == null) { throw new ArgumentNullException(nameof(proj)); }
 			if (pNode == null) { throw new ArgumentNullException(nameof(pNode)); }
 			Cell = cell ?? throw new ArgumentNullException(nameof(cell));
-			var flUDF = DashboardHandler.findDRATAREXValuesUDF(pNode);
-			var args = flUDF?.ChildNodes[1];
+			var udfNode = DashboardHandler.findDRATAREXValuesUDF(pNode);
+			var args = udfNode?.ChildNodes[1];
 			if (XLParser.ExcelFormulaParser.Type(args) != "Arguments")
 			{
 				throw new InvalidOperationException(XLParser.ExcelFormulaParser.Type(args).ToString());
@@ -99,9 +99,9 @@ namespace Dashboards
 			{
 				ret = ws.EvaluateValue(formulaChunk);
 			}
-			catch (Exception ax)
+			catch (Exception ex)
 			{
-				Telemetry.SubmitException(ax, null);
+				Telemetry.SubmitException(ex, null);
 				if (string.IsNullOrEmpty(formulaChunk))
 				{
 					Telemetry.SubmitIssue("Could not parse args", null);
@@ -125,8 +125,8 @@ namespace Dashboards
 			if (proj == null) { throw new ArgumentNullException(nameof(proj)); }
 			if (pNode == null) { throw new ArgumentNullException(nameof(pNode)); }
 			Cell = cell ?? throw new ArgumentNullException(nameof(cell));
-			var flUDF = DashboardHandler.findDRATAREXValuesUDF(pNode);
-			var args = flUDF?.ChildNodes[1];
+			var udfNode = DashboardHandler.findDRATAREXValuesUDF(pNode);
+			var args = udfNode?.ChildNodes[1];
 			if (XLParser.ExcelFormulaParser.Type(args) != "Arguments")
 			{
 				throw new InvalidOperationException(XLParser.ExcelFormulaParser.Type(args).ToString());
