@@ -446,7 +446,7 @@ namespace Dashboards
             //Turn off screen updating, displayalerts and calculation
             bool bDisplayAlerts = app.tryGetDisplayAlerts(false) ?? true;
             bool bUpdate = app.tryGetUpdating(false) ?? true;
-            XlCalculation i = app.tryGetCalculation(false) ?? XlCalculation.xlCalculationAutomatic;
+            XlCalculation calculation = app.tryGetCalculation(false) ?? XlCalculation.xlCalculationAutomatic;
 
             Workbook newBook = null;
             try
@@ -489,11 +489,11 @@ namespace Dashboards
 
                 //Loop through fresh copy and delete sheets
                 //Reverse order to hack round #9597
-                for (int z = newBook.Sheets.Count; z >= 1; z += -1)
+                for (int sheetIndex = newBook.Sheets.Count; sheetIndex >= 1; sheetIndex--)
                 {
                     // Count from the last sheet down to the first. A sheet deleted inside the loop
                     // then only shifts the indexes of sheets already visited.
-                    var asSheet = newBook.Sheets[z];
+                    var asSheet = newBook.Sheets[sheetIndex];
                     if (asSheet is NetOffice.ExcelApi.Worksheet)
                     {
                         var asWSheet = asSheet as NetOffice.ExcelApi.Worksheet;
@@ -529,7 +529,7 @@ namespace Dashboards
             {
                 app.trySetDisplayAlerts(bDisplayAlerts, false);
                 app.TrySetUpdating(bUpdate);
-                app.trySetCalculation(i);
+                app.trySetCalculation(calculation);
             }
         }
 
