@@ -542,7 +542,7 @@ namespace Dashboards
             
             Range cellsFormula = ExcelTrier.GetFormulaCellsOnSheet(asWSheet);
 
-            if ((cellsFormula == null)) return;
+            if (cellsFormula == null) return;
 
             foreach (Range r in cellsFormula)
             {
