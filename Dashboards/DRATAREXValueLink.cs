@@ -20,7 +20,7 @@ namespace Dashboards
 			var args = udfNode?.ChildNodes[1];
 			if (XLParser.ExcelFormulaParser.Type(args) != "Arguments")
 			{
-				throw new InvalidOperationException(XLParser.ExcelFormulaParser.Type(args).ToString());
+				throw new InvalidOperationException(XLParser.ExcelFormulaParser.Type(args));
 			}
 			// Takes the first leaf token of the first argument, so only a literal name is read; a
 			// cell reference yields its address text.
@@ -50,7 +50,7 @@ namespace Dashboards
 			var args = udfNode?.ChildNodes[1];
 			if (XLParser.ExcelFormulaParser.Type(args) != "Arguments")
 			{
-				throw new InvalidOperationException(XLParser.ExcelFormulaParser.Type(args).ToString());
+				throw new InvalidOperationException(XLParser.ExcelFormulaParser.Type(args));
 			}
 
 			// Evaluates the first argument and uses its text as the line item name.
@@ -129,7 +129,7 @@ namespace Dashboards
 			var args = udfNode?.ChildNodes[1];
 			if (XLParser.ExcelFormulaParser.Type(args) != "Arguments")
 			{
-				throw new InvalidOperationException(XLParser.ExcelFormulaParser.Type(args).ToString());
+				throw new InvalidOperationException(XLParser.ExcelFormulaParser.Type(args));
 			}
 
 			// This path never sets NamedRangeEquiv, and a null sourceNode is still passed to
