@@ -34,8 +34,8 @@ Friend Module ModelFileImporter
 			Throw New ArgumentException($"File {filePath} does not exist.")
 		End If
 
-		Dim s_sFile As New StringBuilder
-		Dim sFile As String = String.Empty
+		Dim sheetsText As New StringBuilder
+		Dim fileText As String = String.Empty
 		Dim extension As String = Path.GetExtension(filePath).ToLowerInvariant()
 
 		' Any failure inside this block, including an unsupported extension, goes to telemetry and
@@ -43,22 +43,20 @@ Friend Module ModelFileImporter
 		Try
 			If extension = ".csv" Then
 				' Handle .csv file
-				sFile = ReadAllTextFile(filePath)
+				fileText = ReadAllTextFile(filePath)
 			ElseIf extension.StartsWith(".xlsx") Then
 				' Handle .xlsx file
-				Dim s_sheetFiles = SaveWorkbookAsCSV(filePath)
-				For Each kvp As KeyValuePair(Of String, String) In s_sheetFiles
-					s_sFile.AppendLine($"Worksheet: {kvp.Key}")
-					s_sFile.AppendLine(ReadAllTextFile(kvp.Value))
+				Dim sheetFiles = SaveWorkbookAsCSV(filePath)
+				For Each kvp As KeyValuePair(Of String, String) In sheetFiles
+					sheetsText.AppendLine($"Worksheet: {kvp.Key}")
+					sheetsText.AppendLine(ReadAllTextFile(kvp.Value))
 				Next
-				sFile = s_sFile.ToString()
+				fileText = sheetsText.ToString()
 			Else
 				Throw New InvalidOperationException("Unsupported file type. Only .txt and .xlsx are supported.")
 			End If
 
-			Dim r_sFile = ConvertToMarkdown(sFile)
-
-			Return r_sFile
+			Return ConvertToMarkdown(fileText)
 
 		Catch ex As Exception
 			Telemetry.SubmitException(ex, Nothing)
@@ -95,7 +93,7 @@ Friend Module ModelFileImporter
 	''' <param name="workbook">The workbook to read</param>
 	''' <returns>Dictionary of the sheet names and the file paths to the csv files</returns>
 	Public Function SaveSheetsAsFiles(workbook As NetOffice.ExcelApi.Workbook) As Dictionary(Of String, String)
-		Dim s_TextFiles As New Dictionary(Of String, String)
+		Dim csvFiles As New Dictionary(Of String, String)
 
 		' Directory to save CSV files
 		Dim wbPath = workbook.FullName
@@ -110,10 +108,10 @@ Friend Module ModelFileImporter
 			Dim csvFilePath As String = Path.Combine(directoryPath, $"{worksheet.Name}.csv")
 			worksheet.SaveAs(csvFilePath, XlFileFormat.xlCSV)
 			' Add throws on a duplicate key, and Excel keeps sheet names unique within a workbook.
-			s_TextFiles.Add(worksheet.Name, csvFilePath) ' Add name and path to dictionary
+			csvFiles.Add(worksheet.Name, csvFilePath) ' Add name and path to dictionary
 		Next
 
-		Return s_TextFiles
+		Return csvFiles
 	End Function
 
 	''' <summary>
