@@ -183,9 +183,9 @@ Friend Module ModelFileImporter
 		For Each found As Match In Regex.Matches(responses, RegexPattern)
 			If Not found.Success Then Continue For
 
-			Dim node As ImportedEquation = ParseVariables(found.Value)
-			If Not IsNothing(node) Then
-				variables.Add(node)
+			Dim imported As ImportedEquation = ParseVariables(found.Value)
+			If Not IsNothing(imported) Then
+				variables.Add(imported)
 			End If
 		Next
 
@@ -206,12 +206,12 @@ Friend Module ModelFileImporter
 		' Check if there are exactly 2 parts after the split
 		If Parts.Length = 2 Then
 
-			' Separate the full name, codename, variable
-			Dim fullName As String = (Parts(1)).Trim()
+			' Separate the equation, codename, units
+			Dim equation As String = Parts(1).Trim()
 			' The constant flag below is read from the end of the whole text, not from a star
 			' stripped here.
-			Dim codename As String = (Parts(0)).Trim.TrimEnd("*")
-			Dim variable = String.Empty
+			Dim codename As String = Parts(0).Trim.TrimEnd("*")
+			Dim units = String.Empty
 
 			' remove brackets if they are there
 			If codename.StartsWith("[") Then
@@ -223,12 +223,12 @@ Friend Module ModelFileImporter
 
 			'Check the variable text against the regex
 			Dim matches As MatchCollection = _bracketRegex.Matches(variableText)
-			' If successful, separate the variable out
+			' If successful, separate the units out
 			If matches.Count > 0 Then
-				variable = matches(0).Groups(1).Value
+				units = matches(0).Groups(1).Value
 				' Once units are found, everything from the first "{" onward is dropped, so
 				' "Sales {EUR}" becomes "Sales".
-				fullName = fullName.Split(New Char() {"{"c}, 2)(0).Trim()
+				equation = equation.Split(New Char() {"{"c}, 2)(0).Trim()
 			End If
 
 			' Put the string together to make the imported equation
@@ -236,8 +236,7 @@ Friend Module ModelFileImporter
 
 			' The text after "=" becomes the equation, and the curly-bracket capture becomes the
 			' units. Trim removes any brackets left on either end of the name.
-			Dim n As New ImportedEquation(codename.Trim("[", "]"), fullName, variable, isConstant)
-			Return n
+			Return New ImportedEquation(codename.Trim("[", "]"), equation, units, isConstant)
 		End If
 
 		' Text without "=" yields Nothing, and every caller skips it.
