@@ -331,29 +331,28 @@ Friend Module ModelFileImporter
 	''' <summary>
 	''' Apply LLM responses to the current base schematic
 	''' </summary>
-	''' <param name="Project">Project to modify</param>
+	''' <param name="project">Project to modify</param>
 	''' <param name="wrapper">The assistant holding the responses</param>
 	''' <param name="overwrite">Function which decides whether an equation is written or kept as a comment</param>
-	Friend Sub ImportAmyResponses(Project As IProject, wrapper As AmyWrapperBase, overwrite As Func(Of String, Boolean))
+	Friend Sub ImportAmyResponses(project As IProject, wrapper As AmyWrapperBase, overwrite As Func(Of String, Boolean))
 
 		For Each variable In ParseAmyResponses(wrapper)
-			Dim v_sVariable = variable
 			' Populate the variable object
-			Dim varName = v_sVariable.GetName().ToUpper
+			Dim varName = variable.GetName().ToUpper
 
 			' Apply to the schematic
-			Dim targetEquationNodes = Project.EquationNodes().Where(Function(eq) eq.Name.ToUpper = varName)
-			Dim equationLocalGuy As IEquationNode
+			Dim targetEquationNodes = project.EquationNodes().Where(Function(eq) eq.Name.ToUpper = varName)
+			Dim node As IEquationNode
 			' Unlike the line import, this neither converts between balance and flow nor sets
 			' units or the constant flag. A node that is found keeps its name and type.
 			If targetEquationNodes.Any Then
-				equationLocalGuy = targetEquationNodes.First
+				node = targetEquationNodes.First
 			Else
-				equationLocalGuy = Project.AddNewVariable
-				equationLocalGuy.Name = v_sVariable.GetName()
+				node = project.AddNewVariable
+				node.Name = variable.GetName()
 			End If
 
-			ApplyEquationVariables(equationLocalGuy, v_sVariable.GetEquation(), overwrite)
+			ApplyEquationVariables(node, variable.GetEquation(), overwrite)
 		Next
 
 	End Sub
