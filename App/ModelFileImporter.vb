@@ -365,7 +365,7 @@ Friend Module ModelFileImporter
 	''' <param name="overwrite">Function which returns a boolean that determines whether the equation should be overwritten</param>
 	Private Sub ApplyEquationVariables(eq As IEquationNode, value As String, overwrite As Func(Of String, Boolean))
 
-		Dim write_d As Double
+		Dim number As Double
 		value = value.Trim
 
 		' Write the equation if we are instructed to overwrite, otherwise keep the value as a comment
@@ -377,11 +377,11 @@ Friend Module ModelFileImporter
 			 (eq.IsInput OrElse eq.IsPlaceholder) Then
 				' If we're trying to set % for an input and the value is unparseable to double, store value as it is
 				' Otherwise, when an input also has a unit of percent, set it to a decimal number
-				Dim v_bIsDouble = Double.TryParse(value, write_d)
-				If Not v_bIsDouble Then
+				Dim isNumber = Double.TryParse(value, number)
+				If Not isNumber Then
 					eq.EquationLocal = value
 				Else
-					eq.EquationLocal = (write_d / 100).ToString()
+					eq.EquationLocal = (number / 100).ToString()
 				End If
 			Else
 				' If there are no percent units, proceed normally
