@@ -666,27 +666,19 @@ Friend Module ModelFileImporter
 		End Sub
 
 		Public Function GetName() As String
-			Dim s_Variable = Me
-			Dim name As String = s_Variable._name
-			Return name
+			Return _name
 		End Function
 
 		Public Function GetEquation() As String
-			Dim s_Variable = Me
-			Dim equation As String = s_Variable._equation
-			Return equation
+			Return _equation
 		End Function
 
 		Public Function GetUnits() As String
-			Dim s_Variable = Me
-			Dim units As String = s_Variable._units
-			Return units
+			Return _units
 		End Function
 
 		Public Function GetIsConstant() As Boolean
-			Dim s_Variable = Me
-			Dim isConstant As Boolean = s_Variable._isConstant
-			Return isConstant
+			Return _isConstant
 		End Function
 
 	End Class
