@@ -40,12 +40,12 @@ Friend Module ImageResources
         resourceCulture = value
     End Sub
     
-    Friend Function GetPrimaryBitmap() As System.Drawing.Bitmap
+    Friend Function GetRobotBitmap() As System.Drawing.Bitmap
         Dim obj As Object = GetResourceManager().GetObject("robot", resourceCulture)
         Return CType(obj,System.Drawing.Bitmap)
     End Function
     
-    Friend Function GetSecondaryBitmap() As System.Drawing.Bitmap
+    Friend Function GetUserBitmap() As System.Drawing.Bitmap
         Dim obj As Object = GetResourceManager().GetObject("user", resourceCulture)
         Return CType(obj,System.Drawing.Bitmap)
     End Function

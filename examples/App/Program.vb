@@ -103,8 +103,8 @@ Module Program
         Show("IssueReport", report.GetDetail() & ", submit enabled: " & report.IsSubmitEnabled() & Environment.NewLine &
              File.ReadAllLines(Environment.GetEnvironmentVariable("CALMETO_TelemetryLog")).Last(Function(l) l.Contains("The server is busy")))
 
-        Dim robot = ImageResources.GetPrimaryBitmap()
-        Dim user = ImageResources.GetSecondaryBitmap()
+        Dim robot = ImageResources.GetRobotBitmap()
+        Dim user = ImageResources.GetUserBitmap()
         Show("ImageResources", "robot " & robot.Width & "x" & robot.Height & ", user " & user.Width & "x" & user.Height)
     End Sub
 

@@ -155,8 +155,8 @@ Namespace App
 
         <Fact>
         Public Sub ImageResources_LoadBothBitmaps()
-            Assert.NotNull(ImageResources.GetPrimaryBitmap())
-            Assert.NotNull(ImageResources.GetSecondaryBitmap())
+            Assert.NotNull(ImageResources.GetRobotBitmap())
+            Assert.NotNull(ImageResources.GetUserBitmap())
         End Sub
 
     End Class
