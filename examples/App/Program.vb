@@ -1,4 +1,4 @@
-' Example of 001 (App): runs the model-import helpers on the files made for it (files/), and
+' Example of App: runs the model-import helpers on the files made for it (files/), and
 ' ModelFormulaGenerator through Amy on the OpenAI stand-in server. Argument: the server's address
 ' format (default http://127.0.0.1:5005/{0}/{1}).
 Imports Amy
