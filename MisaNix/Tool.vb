@@ -70,9 +70,7 @@ Public Class ToolBuilder
     })
 
         If isRequired Then
-            If isRequired Then
-                _tool.InputSchema.Required.Add(name)
-            End If
+            _tool.InputSchema.Required.Add(name)
         End If
 
         Return Me
