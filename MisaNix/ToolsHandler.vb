@@ -36,10 +36,7 @@ Friend Class ToolsHandler
         Try
             ' Execute the tool with arguments
             Dim arguments = params("arguments")
-            Dim result As String = tool.Execute(arguments)
-
-            ' Return the result
-            Return result
+            Return tool.Execute(arguments)
 
         Catch ex As Exception
             Return JsonConvert.SerializeObject(New With {
