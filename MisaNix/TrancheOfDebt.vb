@@ -22,7 +22,6 @@ Class TrancheOfDebt
         Me.WaterfallOrder = waterfallOrder
         ' Nothing when the JSON omits it, which is distinct from 0.
         Me.PariPasuDrawdown = pariPasuDrawdown
-        CoverRatio = CoverRatio
         Me.Currency = currency
         Me.IndexedLinkedFacility = indexedLinkedFacility
         Me.DayCountConvention = dayCountConvention
