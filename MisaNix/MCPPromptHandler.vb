@@ -308,8 +308,8 @@ Public Class MCPPromptHandler
     ''' <summary>
     ''' Convenience overload for a single file name.
     ''' </summary>
-    Friend Shared Function getPromptTextFromFiles(filePaths As String) As String
-        Return getPromptTextFromFiles(New List(Of String) From {filePaths})
+    Friend Shared Function getPromptTextFromFiles(filePath As String) As String
+        Return getPromptTextFromFiles(New List(Of String) From {filePath})
     End Function
 
     ''' <summary>
@@ -404,9 +404,6 @@ Public Class MCPPromptHandler
         Dim responseMessages As PromptMessage()
         If Prompts.ContainsKey(name) Then
             promptDef = Prompts(name)
-
-            Dim promptText As String = If(arguments.Count > 0, arguments.Values.First(), "")
-
         Else
             Throw New ArgumentException(name & " is not a valid prompt name.")
         End If
@@ -416,7 +413,7 @@ Public Class MCPPromptHandler
         responseMessages = promptDef.ResponseGenerator.Invoke(arguments)
 
         ' Create the response
-        Dim response As String = JsonConvert.SerializeObject(
+        Return JsonConvert.SerializeObject(
                     New JsonRpcResponse With {
                         .JsonRpc = "2.0",
                         .Id = id,
@@ -424,8 +421,6 @@ Public Class MCPPromptHandler
                             .Messages = responseMessages
                         }
                     })
-
-        Return response
     End Function
 
     ''' <summary>
@@ -440,14 +435,12 @@ Public Class MCPPromptHandler
                 .Prompts = promptsList.ToArray()
             }
 
-        Dim response As String = JsonConvert.SerializeObject(
+        Return JsonConvert.SerializeObject(
                     New JsonRpcResponse With {
                         .JsonRpc = "2.0",
                         .Id = requestId,
                         .Result = promptsListResult
                     })
-
-        Return response
     End Function
 
 
