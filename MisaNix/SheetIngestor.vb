@@ -200,9 +200,9 @@ Class SheetIngestor
 
     Private Shared Function ingestSheet(ingestor As IngestorManager, importedBook As IWorkbook, tSheet As String, fullNameOfOriginalExcelBook As String, sheetComments As Dictionary(Of String, String)) As Dictionary(Of String, List(Of SheetRowRef))
         Dim xSheet As IWorksheet = importedBook.Worksheets(tSheet)
-        Dim firstInputRowSert As Integer = ModelMakerOptions.Instance.FirstInputFunctionRow
+        Dim firstInputRow As Integer = ModelMakerOptions.Instance.FirstInputFunctionRow
         ' A negative option is clamped to the first row.
-        If firstInputRowSert < 0 Then firstInputRowSert = 0
+        If firstInputRow < 0 Then firstInputRow = 0
 
         Dim usedRange = xSheet.UsedRange
         ' Row is zero-based, so this is one past the last used row. For example, used rows
@@ -210,7 +210,7 @@ Class SheetIngestor
         Dim lastRow As Integer = usedRange.RowCount + usedRange.Row
 
         ' Only the first column, from the first input row down, goes to the ingestor.
-        Dim mRange As IRange = xSheet.Range(firstInputRowSert, 0, lastRow, 0)
+        Dim mRange As IRange = xSheet.Range(firstInputRow, 0, lastRow, 0)
 
         ingestor.Ingest(mRange, ModelMakerOptions.Instance, tSheet, fullNameOfOriginalExcelBook, sheetComments)
         Return ingestor.DuplicateNames
