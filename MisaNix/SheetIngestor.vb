@@ -226,9 +226,9 @@ Class SheetIngestor
         For Each sn In selectedSheets
             Dim tSheet = TryCast(activeBook.Worksheets(sn), Worksheet)
             If tSheet IsNot Nothing Then
-                Dim total = tSheet.Comments
-                If total.Count > 0 Then  'if there are comments do them too
-                    For Each cmt As Comment In total
+                Dim sheetComments = tSheet.Comments
+                If sheetComments.Count > 0 Then  'if there are comments do them too
+                    For Each cmt As Comment In sheetComments
                         'get the name from the input name column
                         Dim xrng As Range = TryCast(cmt.Parent, Range)
                         If xrng IsNot Nothing Then
