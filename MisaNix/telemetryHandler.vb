@@ -122,14 +122,14 @@ Friend Class telemetryHandler
     End Sub
 
     Private Sub tagExcelSeparators()
-        Dim xlArgSep As String = ExcelTrier.tryExcelFunction(Function() _xlApp.DecimalSeparator, False, True)
+        Dim xlDecSep As String = ExcelTrier.tryExcelFunction(Function() _xlApp.DecimalSeparator, False, True)
         Dim xlThsSep As String = ExcelTrier.tryExcelFunction(Function() _xlApp.ThousandsSeparator, False, True)
         ' One tag is written if either separator is missing, so the report never shows only half
         ' the pair.
-        If String.IsNullOrEmpty(xlArgSep) OrElse String.IsNullOrEmpty(xlThsSep) Then
+        If String.IsNullOrEmpty(xlDecSep) OrElse String.IsNullOrEmpty(xlThsSep) Then
             Telemetry.SetTag("Could not read the Excel separators")
         Else
-            Telemetry.SetTag("Excel decimal point: " & xlArgSep)
+            Telemetry.SetTag("Excel decimal point: " & xlDecSep)
             Telemetry.SetTag("Excel thousands separator: " & xlThsSep)
         End If
     End Sub
