@@ -25,7 +25,7 @@ namespace Amy
         public AmyType AmyType { get; private set; }
 
 
-        protected const string amyFromTranscriptSystemPrompt1 = @"You are an expert financial modeller. Your job is to build a financial model based on the transcript of a call with the person who is going to use the model.
+        protected const string amyFromTranscriptSystemPrompt = @"You are an expert financial modeller. Your job is to build a financial model based on the transcript of a call with the person who is going to use the model.
 It is really important that financial models are a close match to the requirements in the transcript. Give a response that uses the information in the transcript - don't just give a generic answer. 
 You should also feel free to use your expertise to comment on assumptions or anything else that the person might say. The comments should be constructive, helpful and focus on issues which need to be clarified, or on aspects of the transcript which seem unusual or inconsistent.";
 
@@ -150,10 +150,10 @@ You will offer to explain any part or section of it, or to highlight any issues 
         }
 
 
-        internal void AppendCompletionText(string m, bool isLast = false)
+        internal void AppendCompletionText(string newText, bool isLast = false)
         {
 
-            _bufferThis += m;
+            _bufferThis += newText;
             if (_bufferThis.Length > _bufferLength || (isLast && _bufferThis.Length > 0))
             {
                 string text = _bufferThis;
@@ -173,16 +173,16 @@ You will offer to explain any part or section of it, or to highlight any issues 
 
         protected abstract double costPerOutputToken { get; }
 
-        private void Constructor(AmyType t)
+        private void Constructor(AmyType type)
         {
-            AmyType = t;
+            AmyType = type;
 
         }
 
-        internal AmyWrapperBase(string k, Amy.AmyType t)
+        internal AmyWrapperBase(string apiKey, Amy.AmyType type)
         {
-            apiKey = k;
-            Constructor(t);
+            this.apiKey = apiKey;
+            Constructor(type);
         }
 
         #endregion
@@ -194,7 +194,7 @@ You will offer to explain any part or section of it, or to highlight any issues 
             switch (this.AmyType)
             {
                 case AmyType.FromTranscript:
-                    return amyFromTranscriptSystemPrompt1;
+                    return amyFromTranscriptSystemPrompt;
                 case AmyType.FromDocument:
                     return amyFromDocumentSystemPrompt;
                 case AmyType.EditModel:
@@ -214,8 +214,8 @@ You will offer to explain any part or section of it, or to highlight any issues 
         public abstract void GetResponseAsync(string input);
         public abstract Task<string> GetResponse(string input, bool IsDocument);
 
-        public abstract void AppendUserInput(string v, bool IsDocument);
-        public abstract void AppendResponse(string v);
+        public abstract void AppendUserInput(string userInput, bool IsDocument);
+        public abstract void AppendResponse(string response);
 
         public abstract List<string> AllResponses();
 
@@ -255,14 +255,14 @@ You will offer to explain any part or section of it, or to highlight any issues 
     // the event for new text output
     public class CompletionTextEventArgs : EventArgs
     {
-        private readonly string _res;
+        private readonly string _text;
 
-        public CompletionTextEventArgs(string res)
+        public CompletionTextEventArgs(string text)
         {
-            _res = res;
+            _text = text;
         }
 
-        public string Text => _res;
+        public string Text => _text;
     }
 
     // the event for a file to be uploaded or the current project to be uploaded
