@@ -19,7 +19,7 @@ internal sealed class OpenAiChatWrapper : AmyWrapperBase
     protected static Func<string, IProject> projectFactory;
     protected double temperature = 0.0;
 
-    internal OpenAiChatWrapper(string apiKey, AmyType type, Func<string, IProject> componentProvider_p)
+    internal OpenAiChatWrapper(string apiKey, AmyType type, Func<string, IProject> loadComponent)
         : base(apiKey, type)
     {
         openAIAPI = GetOpenAIAPI(apiKey);
@@ -31,7 +31,7 @@ internal sealed class OpenAiChatWrapper : AmyWrapperBase
                 MaxTokens = 4000
             }
             );
-        projectFactory = componentProvider_p;
+        projectFactory = loadComponent;
         this.conversation.AppendSystemMessage(this.amySystemPrompt());
 
         this._inputTokensSoFar = 0;
@@ -174,16 +174,14 @@ internal sealed class OpenAiChatWrapper : AmyWrapperBase
 
     static string EquationNodes(IEnumerable<IEquationNode> eqNodes)
     {
-        IEquationNode output = null;
         StringBuilder sb = new StringBuilder();
-        foreach (var eql in eqNodes)
+        foreach (var node in eqNodes)
         {
-            if (!eql.IsInput)
+            if (!node.IsInput)
             {
-                output = eql;
-                if (!output.IsPlaceholder)
+                if (!node.IsPlaceholder)
                 {
-                    sb.AppendLine($"  Equation Node {output.Name}. Dratarex: {output.EquationDRATAREXInternal}");
+                    sb.AppendLine($"  Equation Node {node.Name}. Dratarex: {node.EquationDRATAREXInternal}");
                 }
             }
         }
@@ -193,7 +191,7 @@ internal sealed class OpenAiChatWrapper : AmyWrapperBase
     public override void GetResponseAsync(string userInput)
     {
         this.conversation.AppendUserInput(userInput);
-        this.conversation.StreamResponseFromChatbotAsync(PrintInBackForesight).Wait();
+        this.conversation.StreamResponseFromChatbotAsync(AppendStreamedText).Wait();
         this.AppendCompletionText(string.Empty, true);
     }
 
@@ -415,7 +413,7 @@ internal sealed class OpenAiChatWrapper : AmyWrapperBase
     #endregion
     #endregion
 
-    private void PrintInBackForesight(string text)
+    private void AppendStreamedText(string text)
     {
         this.AppendCompletionText(text);
     }
