@@ -105,7 +105,7 @@ internal abstract class ClaudeChatWrapper : AmyWrapperBase
                 // After a reply the user's text opens a new human turn.
                 if (i > 0 && messages[i - 1].Role == ChatMessageRole.Assistant)
                     sb.Append($"{HumanSalutation} ");
-                sb.AppendLine($"{message.Content}");
+                sb.AppendLine(message.Content);
             }
             else if (role == ChatMessageRole.Assistant.ToString())
             {

@@ -155,7 +155,7 @@ internal sealed class OpenAiChatWrapper : AmyWrapperBase
                         similarFunctionsSB.Append($"The description of the requested Model Block #{(i + 1)} in the query is: ");
                         similarFunctionsSB.AppendLine(component.Description + "\n");
                         similarFunctionsSB.AppendLine("DRATAREX of this Model Block is");
-                        similarFunctionsSB.AppendLine($"{EquationNodes(component.EquationNodes())}");
+                        similarFunctionsSB.AppendLine(EquationNodes(component.EquationNodes()));
                     }
                 }
                 similarFunctionsSB.AppendLine("Please use this information in answering the query.");
@@ -201,7 +201,7 @@ internal sealed class OpenAiChatWrapper : AmyWrapperBase
         List<string> allAssistantResponses = AllResponses();
         for (int i = 0; i < allAssistantResponses.Count; i++)
         {
-            allResponsesText.AppendLine($"{allAssistantResponses[i].ToString()}");
+            allResponsesText.AppendLine(allAssistantResponses[i].ToString());
         }
         Conversation tempConvo = this.openAIAPI.Chat.CreateConversation(
             new ChatRequest()
