@@ -59,13 +59,13 @@ namespace ClipboardLinker
         /// Gets the excel Range from the IDataObject. Suitable for different Excel versions because it takes the raw clipboard information.
         /// </summary>
         /// <param name="dataObject">the data from the Clipboard.ContainsData("Biff12")</param>
-        private static Microsoft.Office.Interop.Excel.Range GetRange(IDataObject dataObject, char columnBeginning, char columnEnding)
+        private static Microsoft.Office.Interop.Excel.Range GetRange(IDataObject dataObject, char rowCapLetter, char colCapLetter)
         {
             IStream iStream = GetIStream(dataObject);
 
             IMoniker moniker = GetIMoniker(iStream);
 
-            Microsoft.Office.Interop.Excel.Range clipboardRange = GetExcelRange(moniker, columnBeginning, columnEnding);
+            Microsoft.Office.Interop.Excel.Range clipboardRange = GetExcelRange(moniker, rowCapLetter, colCapLetter);
 
             return clipboardRange;
         }
@@ -114,7 +114,7 @@ namespace ClipboardLinker
             return null;
         }
 
-        private static Microsoft.Office.Interop.Excel.Range GetExcelRange(IMoniker moniker, char columnBeginning, char columnEnding)
+        private static Microsoft.Office.Interop.Excel.Range GetExcelRange(IMoniker moniker, char rowCapLetter, char colCapLetter)
         {
             var subMonikers = GetSubMonikers(moniker);
 
@@ -144,7 +144,7 @@ namespace ClipboardLinker
                 return null;
             }
 
-            var resolver = new MonikerRangeResolver(subMonikers[1], bindCtx, columnBeginning, columnEnding);
+            var resolver = new MonikerRangeResolver(subMonikers[1], bindCtx, rowCapLetter, colCapLetter);
 
             var storedClipboard = resolver.Resolve(workbook);
             return storedClipboard;
@@ -188,18 +188,18 @@ namespace ClipboardLinker
             private string sheetName;
             private string firstAddress;
             private string lastAddress;
-            private static char firstColumnLetter;
-            private static char lastColumnLetter;
+            private static char rowLetter;
+            private static char columnLetter;
 
-            public MonikerRangeResolver(IMoniker itemMoniker, IBindCtx bindCtx, char columnBeginning, char columnEnding)
+            public MonikerRangeResolver(IMoniker itemMoniker, IBindCtx bindCtx, char rowCapLetter, char colCapLetter)
             {
                 if (itemMoniker == null)
                 {
                     throw new ArgumentNullException(nameof(itemMoniker), @"itemMoniker cannot be null!");
                 }
 
-                firstColumnLetter = columnBeginning;
-                lastColumnLetter = columnEnding;
+                rowLetter = rowCapLetter;
+                columnLetter = colCapLetter;
                 itemMoniker.GetDisplayName(bindCtx, null, out displayName);
             }
         }

@@ -71,7 +71,7 @@ namespace ClipboardLinker
 
                 referenceParts = new ReferenceParts(displayName);
                 sheetName = referenceParts.SheetName;
-                referenceStyle = referenceParts.IsR1C1(firstColumnLetter, lastColumnLetter) ? XlReferenceStyle.xlR1C1 : XlReferenceStyle.xlA1;
+                referenceStyle = referenceParts.IsR1C1(rowLetter, columnLetter) ? XlReferenceStyle.xlR1C1 : XlReferenceStyle.xlA1;
                 firstAddress = toA1(referenceParts.First);
                 lastAddress = toA1(referenceParts.Last);
 
@@ -80,7 +80,7 @@ namespace ClipboardLinker
             }
 
             private string toA1(string part) => referenceStyle == XlReferenceStyle.xlR1C1
-                ? RangeName.R1C1ToA1(part, firstColumnLetter, lastColumnLetter)
+                ? RangeName.R1C1ToA1(part, rowLetter, columnLetter)
                 : part.Replace("$", "");
         }
     }
