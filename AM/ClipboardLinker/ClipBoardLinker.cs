@@ -45,7 +45,7 @@ namespace ClipboardLinker
         //it instantiates a Range object out of the Clipboard content. Can be used instead of Excel.Application's "Clipboard.Range".
         public static NetOffice.ExcelApi.Range GetRange(char rowCapLetter, char colCapLetter)
         {
-            return new NetOffice.ExcelApi.Range(null, null, GetRange(GetIDataObject() as IDataObject, rowCapLetter, colCapLetter));
+            return new NetOffice.ExcelApi.Range(null, null, GetRange(GetIDataObject(), rowCapLetter, colCapLetter));
         }
 
         private static IDataObject GetIDataObject()
@@ -65,9 +65,7 @@ namespace ClipboardLinker
 
             IMoniker moniker = GetIMoniker(iStream);
 
-            Microsoft.Office.Interop.Excel.Range clipboardRange = GetExcelRange(moniker, rowCapLetter, colCapLetter);
-
-            return clipboardRange;
+            return GetExcelRange(moniker, rowCapLetter, colCapLetter);
         }
 
         /// <summary>Gets the IStream.</summary>
@@ -85,12 +83,11 @@ namespace ClipboardLinker
                 cfFormat = (short)DataFormats.GetFormat("Biff12").Id,
                 dwAspect = DVASPECT.DVASPECT_CONTENT,
                 lindex = -1,
-                ptd = new IntPtr(0),
+                ptd = IntPtr.Zero,
                 tymed = TYMED.TYMED_ISTREAM
             };
             dataObject.GetData(ref formatEtc, out medium);
-            var returnObject = Marshal.GetObjectForIUnknown(medium.unionmember) as IStream;
-            return returnObject;
+            return Marshal.GetObjectForIUnknown(medium.unionmember) as IStream;
         }
 
         private static IMoniker GetIMoniker(IStream theStream)
@@ -100,8 +97,7 @@ namespace ClipboardLinker
                 throw new ArgumentNullException(@"theIStream", @"theStream cannot be null!");
             }
 
-            var ptr = IntPtr.Zero;
-            theStream.Seek(0L, 0, ptr);
+            theStream.Seek(0L, 0, IntPtr.Zero);
 
             Guid guidIus = Marshal.GenerateGuidForType(typeof(stdole.IUnknown));  // IID_IUnknown
             object rawMonikerObject;
@@ -146,8 +142,7 @@ namespace ClipboardLinker
 
             var resolver = new MonikerRangeResolver(subMonikers[1], bindCtx, rowCapLetter, colCapLetter);
 
-            var storedClipboard = resolver.Resolve(workbook);
-            return storedClipboard;
+            return resolver.Resolve(workbook);
         }
 
         private static List<IMoniker> GetSubMonikers(IMoniker moniker)
