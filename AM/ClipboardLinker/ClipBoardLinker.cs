@@ -99,9 +99,9 @@ namespace ClipboardLinker
 
             theStream.Seek(0L, 0, IntPtr.Zero);
 
-            Guid guidIus = Marshal.GenerateGuidForType(typeof(stdole.IUnknown));  // IID_IUnknown
+            Guid iidIUnknown = Marshal.GenerateGuidForType(typeof(stdole.IUnknown));  // IID_IUnknown
             object rawMonikerObject;
-            var hResult = ole32.OleLoadFromStream(theStream, ref guidIus, out rawMonikerObject);
+            var hResult = ole32.OleLoadFromStream(theStream, ref iidIUnknown, out rawMonikerObject);
             if (hResult)
             {
                 return rawMonikerObject as IMoniker;
@@ -121,8 +121,8 @@ namespace ClipboardLinker
             //Einzelmonikers sind Instanzen von ItemMoniker
 
             ////Create a bind context
-            var hrbtCtx = ole32.CreateBindCtx(0, out var bindCtx);
-            if ((!hrbtCtx) || (bindCtx == null))
+            var bindCtxResult = ole32.CreateBindCtx(0, out var bindCtx);
+            if ((!bindCtxResult) || (bindCtx == null))
             {
                 throw new ApplicationException("could not get binding context!");
             }
