@@ -21,67 +21,67 @@ namespace AM.Interop.Excel
 			{
 				throw new ArgumentOutOfRangeException(StringResolver.ak(194272728));
 			}
-			int num = columnNumber;
-			string text = string.Empty;
-			while (num > 0)
+			int dividend = columnNumber;
+			string columnName = string.Empty;
+			while (dividend > 0)
 			{
-				int num2 = (num - 1) % 26;
-				text = Convert.ToChar(65 + num2) + text;
-				num = (num - num2) / 26;
+				int modulo = (dividend - 1) % 26;
+				columnName = Convert.ToChar(65 + modulo) + columnName;
+				dividend = (dividend - modulo) / 26;
 			}
-			return text;
+			return columnName;
 		}
 
 		public static int GetColumnNumber(string columnName)
 		{
-			int num = 0;
-			int i = 1;
-			int j = columnName.Length - 1;
-			while (j >= 0)
+			int columnNumber = 0;
+			int placeValue = 1;
+			int index = columnName.Length - 1;
+			while (index >= 0)
 			{
-				num += ((int)(columnName[j] - 'A') + 1) * i;
-				i *= 26;
-				j--;
+				columnNumber += ((int)(columnName[index] - 'A') + 1) * placeValue;
+				placeValue *= 26;
+				index--;
 			}
-			return num;
+			return columnNumber;
 		}
 
 		public static string R1C1ToA1(string R1C1Name, char rowCapLetter, char colCapLetter)
 		{
-			string[] array = R1C1Name.Split(new char[]
+			string[] parts = R1C1Name.Split(new char[]
 			{
 				rowCapLetter,
 				colCapLetter
 			});
-			if (array.Length == 3)
+			if (parts.Length == 3)
 			{
-				return RangeName.GetColumnName(int.Parse(array[2])) + array[1];
+				return RangeName.GetColumnName(int.Parse(parts[2])) + parts[1];
 			}
-			if (array.Length == 2 && R1C1Name.Contains(colCapLetter.ToString()))
+			if (parts.Length == 2 && R1C1Name.Contains(colCapLetter.ToString()))
 			{
-				return RangeName.GetColumnName(int.Parse(array[1]));
+				return RangeName.GetColumnName(int.Parse(parts[1]));
 			}
-			if (array.Length == 2 && R1C1Name.Contains(rowCapLetter.ToString()))
+			if (parts.Length == 2 && R1C1Name.Contains(rowCapLetter.ToString()))
 			{
-				return array[1];
+				return parts[1];
 			}
 			throw new ApplicationException(StringResolver.ak(194272723) + R1C1Name);
 		}
 
 		public static string A1ToR1C1(string A1Name)
 		{
-			string[] array = Regex.Split(A1Name, StringResolver.ak(194272752));
-			if (array.Length == 2)
+			string[] parts = Regex.Split(A1Name, StringResolver.ak(194272752));
+			if (parts.Length == 2)
 			{
-				return StringResolver.ak(194272740) + array[1] + StringResolver.ak(194272668) + RangeName.GetColumnNumber(array[0]).ToString();
+				return StringResolver.ak(194272740) + parts[1] + StringResolver.ak(194272668) + RangeName.GetColumnNumber(parts[0]).ToString();
 			}
-			if (array.Length == 1 && char.IsDigit(array[0][0]))
+			if (parts.Length == 1 && char.IsDigit(parts[0][0]))
 			{
-				return StringResolver.ak(194272740) + array[0];
+				return StringResolver.ak(194272740) + parts[0];
 			}
-			if (array.Length == 1 && char.IsLetter(array[0][0]))
+			if (parts.Length == 1 && char.IsLetter(parts[0][0]))
 			{
-				return StringResolver.ak(194272668) + RangeName.GetColumnNumber(array[0]).ToString();
+				return StringResolver.ak(194272668) + RangeName.GetColumnNumber(parts[0]).ToString();
 			}
 			throw new ApplicationException(StringResolver.ak(194272660) + A1Name);
 		}
