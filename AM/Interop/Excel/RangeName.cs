@@ -39,7 +39,7 @@ namespace AM.Interop.Excel
 			int index = columnName.Length - 1;
 			while (index >= 0)
 			{
-				columnNumber += ((int)(columnName[index] - 'A') + 1) * placeValue;
+				columnNumber += ((columnName[index] - 'A') + 1) * placeValue;
 				placeValue *= 26;
 				index--;
 			}
