@@ -1,15 +1,5 @@
 using System;
-using System.CodeDom;
-using System.CodeDom.Compiler;
-using System.Runtime;
-using System.Runtime.CompilerServices;
-using System.Runtime.ExceptionServices;
-using System.Security;
-using System.Security.Cryptography;
-using System.Security.Permissions;
 using System.Text.RegularExpressions;
-using System.Runtime.Versioning;
-#pragma warning disable 1699
 
 namespace AM.Interop.Excel
 {
