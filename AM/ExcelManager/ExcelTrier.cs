@@ -27,7 +27,7 @@ namespace ExcelManager
         /// </summary>
         public static T tryExcelFunction<T>(Func<T> tFunc, bool askUserIfExcelBusy, bool silent)
         {
-            COMException txExcpt = null;
+            COMException lastComError = null;
             do
             {
                 for (int i = 0; i <= maxTries; i++)
@@ -43,12 +43,12 @@ namespace ExcelManager
                     }
                     catch (COMException ex)
                     {
-                        txExcpt = ex;
+                        lastComError = ex;
                         Thread.Sleep(sleepTime);
                     }
                 }
 
-                if (txExcpt != null && !silent) Telemetry.SubmitIssue("Could not access Excel for some reason: " + txExcpt.Message, null);
+                if (lastComError != null && !silent) Telemetry.SubmitIssue("Could not access Excel for some reason: " + lastComError.Message, null);
             }
             while (userWantsToKeepWaiting(askUserIfExcelBusy));
 
