@@ -118,8 +118,8 @@ Public Class Documenter
         ' IsDate guards the Parse call below, so a missing or malformed save time is simply left
         ' out.
         If IsDate(rawLastSaveTime) Then
-            Dim thologicalSaveTime = DateTime.Parse(rawLastSaveTime)
-            info.Add("Last save time", CStr(thologicalSaveTime.ToString("HH:mm MMM dd, yyyy")))
+            Dim lastSaveTime = DateTime.Parse(rawLastSaveTime)
+            info.Add("Last save time", lastSaveTime.ToString("HH:mm MMM dd, yyyy"))
 
         End If
 
