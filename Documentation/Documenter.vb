@@ -398,7 +398,7 @@ Public Class Documenter
     End Function
 
 
-    Private Shared Function GetProperty(xlFile As Workbook, propertyToStoreIn As String) As String
+    Private Shared Function GetProperty(xlFile As Workbook, propertyName As String) As String
 
         If xlFile Is Nothing Then Throw New ArgumentNullException(NameOf(xlFile))
 
@@ -414,19 +414,19 @@ Public Class Documenter
             'This fix allows us to write (most) doubles the way we want.
             Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
 
-            Dim itemExists As Object = ExistsDocProp(propertyToStoreIn, fileProperties)
+            Dim docProperty As Object = ExistsDocProp(propertyName, fileProperties)
 
-            If itemExists IsNot Nothing Then
+            If docProperty IsNot Nothing Then
                 ' The properties collection is only known as Object, so Value is read through late
                 ' binding.
-                Dim propertyValue As Object = itemExists.GetType().InvokeMember("Value", Reflection.BindingFlags.GetProperty, Nothing, itemExists, Array.Empty(Of Object))
+                Dim propertyValue As Object = docProperty.GetType().InvokeMember("Value", Reflection.BindingFlags.GetProperty, Nothing, docProperty, Array.Empty(Of Object))
                 Dim returnValue As String = String.Empty
                 If propertyValue IsNot Nothing Then returnValue = propertyValue.ToString
                 Return returnValue
             Else
                 'The property does not exist. We should however always be able to put it there.
                 'Issue needs investigation
-                Telemetry.SubmitIssue("Could not find the " & propertyToStoreIn & " property in Excel", Nothing)
+                Telemetry.SubmitIssue("Could not find the " & propertyName & " property in Excel", Nothing)
                 Return String.Empty
             End If
 
