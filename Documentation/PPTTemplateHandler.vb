@@ -327,10 +327,10 @@ Class PPTTemplateHandler
 
     End Function
 
-    Private Shared Function tryToAddNode(baseNode As SmartArtNode, msoSmartArtNodeBelow As MsoSmartArtNodePosition,
-                                         msoSmartArtNodeTypeDefault As MsoSmartArtNodeType) As Boolean
+    Private Shared Function tryToAddNode(baseNode As SmartArtNode, position As MsoSmartArtNodePosition,
+                                         nodeType As MsoSmartArtNodeType) As Boolean
         Try
-            baseNode.AddNode(msoSmartArtNodeBelow, msoSmartArtNodeTypeDefault)
+            baseNode.AddNode(position, nodeType)
             Return True
         Catch ex As ArgumentException
             Telemetry.SubmitIssue(ex.Message, Nothing)
@@ -342,9 +342,9 @@ Class PPTTemplateHandler
     ''' <summary>
     ''' Exact name match on the first shape with a text frame; Nothing if there is none.
     ''' </summary>
-    Private Shared Function getTextBoxOfName(pSlide As PowerPoint.Slide, unitBoxName As String) As TextFrame
+    Private Shared Function getTextBoxOfName(pSlide As PowerPoint.Slide, boxName As String) As TextFrame
         For Each pShape As Microsoft.Office.Interop.PowerPoint.Shape In pSlide.Shapes
-            If pShape.HasTextFrame AndAlso pShape.Name = unitBoxName Then
+            If pShape.HasTextFrame AndAlso pShape.Name = boxName Then
                 Return pShape.TextFrame
             End If
         Next
