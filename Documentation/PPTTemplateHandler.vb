@@ -218,11 +218,11 @@ Class PPTTemplateHandler
             T2 = .Top
             B2 = .Top + .Height
         End With
-        Dim VVert As Boolean
-        If T1 > T2 AndAlso T1 < B2 Then VVert = True
-        If T1 < T2 AndAlso B1 > T2 Then VVert = True
+        Dim verticalOverlap As Boolean
+        If T1 > T2 AndAlso T1 < B2 Then verticalOverlap = True
+        If T1 < T2 AndAlso B1 > T2 Then verticalOverlap = True
 
-        Return VVert
+        Return verticalOverlap
     End Function
 
     Private Shared Function addSmartArt(artLayoutShape As PowerPoint.Shape, ArtText As ISmartNode) As SmartArt
