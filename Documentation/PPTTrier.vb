@@ -32,7 +32,6 @@ Class PPTTrier
     Public Shared Function tryPPTFunction(tFunc As Func(Of Object), pTries As Integer, askUser As Boolean) As Object
 
         Dim txExcpt As System.Runtime.InteropServices.COMException = Nothing
-        Dim out As Object
         Dim i As Integer
 
         ' Each time the user agrees to keep waiting, a full round is repeated. With askUser False
@@ -41,8 +40,7 @@ Class PPTTrier
             i = 0
             Do
                 Try
-                    out = tFunc.Invoke
-                    Return out
+                    Return tFunc.Invoke
                 Catch ex As ObjectDisposedException
                     Telemetry.SubmitIssue("Tried to act on disposed object. Stack is: " & ex.StackTrace, Nothing)
                     Return Nothing
@@ -87,15 +85,13 @@ Class PPTTrier
     Public Shared Function tryPPTFunction(tFunc As Func(Of Boolean), pTries As Integer, askUser As Boolean) As Boolean?
 
         Dim txExcpt As System.Runtime.InteropServices.COMException = Nothing
-        Dim out As Boolean?
         Dim i As Integer
 
         Do
             i = 0
             Do
                 Try
-                    out = tFunc.Invoke
-                    Return out
+                    Return tFunc.Invoke
                 Catch ex As ObjectDisposedException
                     Telemetry.SubmitIssue("Tried to act on disposed object. Stack is: " & ex.StackTrace, Nothing)
                     Return Nothing
@@ -129,14 +125,12 @@ Class PPTTrier
     ''' </summary>
     Public Shared Function tryPPTFunction(tFunc As Func(Of String), pTries As Integer, askUser As Boolean) As String
         Dim txExcpt As System.Runtime.InteropServices.COMException = Nothing
-        Dim out As String
         Dim i As Integer
         Do
             i = 0
             Do
                 Try
-                    out = tFunc.Invoke
-                    Return out
+                    Return tFunc.Invoke
                 Catch ex As ObjectDisposedException
                     Telemetry.SubmitIssue("Tried to act on disposed object. Stack is: " & ex.StackTrace, Nothing)
                     Return Nothing
@@ -164,15 +158,13 @@ Class PPTTrier
     ''' </summary>
     Public Shared Function tryPPTFunction(tFunc As Func(Of Integer), pTries As Integer, askUser As Boolean) As Integer?
         Dim txExcpt As System.Runtime.InteropServices.COMException = Nothing
-        Dim out As Integer?
         Dim i As Integer
 
         Do
             i = 0
             Do
                 Try
-                    out = tFunc.Invoke
-                    Return out
+                    Return tFunc.Invoke
                 Catch ex As ObjectDisposedException
                     Telemetry.SubmitIssue("Tried to act on disposed object. Stack is: " & ex.StackTrace, Nothing)
                     Return Nothing
@@ -244,15 +236,13 @@ Class PPTTrier
     ''' </summary>
     Public Shared Function tryGetApplication(pBook As Presentation, maxTries As Integer, askUser As Boolean) As Application
         Dim txExcpt As System.Runtime.InteropServices.COMException = Nothing
-        Dim outApp As Application
         Dim i As Integer
 
         Do
             i = 0
             Do
                 Try
-                    outApp = pBook.Application
-                    Return outApp
+                    Return pBook.Application
                 Catch ex As ObjectDisposedException
                     Telemetry.SubmitIssue("Tried to act on disposed object. Stack is: " & ex.StackTrace, Nothing)
                     Return Nothing
