@@ -112,17 +112,17 @@ Public Class PresentationWrapper
         ' The table gets one row per dictionary entry, in enumeration order, and starts 10 points
         ' below the subtitle. For example, a subtitle at Top 100 with Height 40 puts the table at
         ' 150.
-        Dim shpx = sld.Shapes.AddTable(titleText.Count, 2, shpSubTitle.Left, shpTop + 10, 500, 200)
+        Dim tableShape = sld.Shapes.AddTable(titleText.Count, 2, shpSubTitle.Left, shpTop + 10, 500, 200)
         Dim currentrow As Integer = 1
         For Each kvp As KeyValuePair(Of String, String) In titleText
-            shpx.Table.Cell(currentrow, 1).Shape.TextFrame.TextRange.Text = kvp.Key
-            shpx.Table.Cell(currentrow, 2).Shape.TextFrame.TextRange.Text = kvp.Value
+            tableShape.Table.Cell(currentrow, 1).Shape.TextFrame.TextRange.Text = kvp.Key
+            tableShape.Table.Cell(currentrow, 2).Shape.TextFrame.TextRange.Text = kvp.Value
             currentrow += 1
         Next
-        shpx.Table.FirstRow = False
-        shpx.Table.FirstCol = True
+        tableShape.Table.FirstRow = False
+        tableShape.Table.FirstCol = True
         ' Of the 500-point table width, 200 goes to the key column.
-        shpx.Table.Columns(1).Width = 200
+        tableShape.Table.Columns(1).Width = 200
         Return sld
     End Function
 
