@@ -1,4 +1,4 @@
-// Example of Amy (006): a wrapper made by AIWrapperFactory chats with the OpenAI stand-in server
+// Example of Amy: a wrapper made by AIWrapperFactory chats with the OpenAI stand-in server
 // (stubs/OpenAIServer), which computes each reply from what it is asked. Argument: the server's
 // address format (default http://127.0.0.1:5005/{0}/{1}).
 using Amy;
